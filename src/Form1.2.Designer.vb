@@ -1,0 +1,54 @@
+Partial Class Form1
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents Button1 As Button
+    Friend WithEvents Button2 As Button
+    Friend WithEvents Button3 As Button
+    Friend WithEvents Button4 As Button
+    Friend WithEvents Button10 As Button
+    Friend WithEvents Button13 As Button
+    Friend WithEvents btnPause As Button
+    Friend WithEvents ListBox1 As ListBox
+    Friend WithEvents Panel1 As Panel
+    Friend WithEvents ButtonCanvas As Panel
+    Friend WithEvents ButtonVScroll As VScrollBar
+    Friend WithEvents Label2 As Label
+    Friend WithEvents Label3 As Label
+    Friend WithEvents cmsList As ContextMenuStrip
+    Friend WithEvents miAddBank As ToolStripMenuItem
+    Friend WithEvents miRenameBank As ToolStripMenuItem
+    Friend WithEvents miDeleteBank As ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator1 As ToolStripSeparator
+    Friend WithEvents miBankUp As ToolStripMenuItem
+    Friend WithEvents miBankDown As ToolStripMenuItem
+    Friend WithEvents cmsPanel As ContextMenuStrip
+    Friend WithEvents miAddSounds As ToolStripMenuItem
+    Friend WithEvents ToolStripSeparator2 As ToolStripSeparator
+    Friend WithEvents miClearPage As ToolStripMenuItem
+    Friend WithEvents cmsSound As ContextMenuStrip
+    Friend WithEvents miSoundRename As ToolStripMenuItem
+    Friend WithEvents miSoundHotkey As ToolStripMenuItem
+    Friend WithEvents miSoundAddLyrics As ToolStripMenuItem
+    Friend WithEvents miSoundRemoveLyrics As ToolStripMenuItem
+    Friend WithEvents miSoundOpenLyrics As ToolStripMenuItem
+    Friend WithEvents miSoundOpenLyricsFolder As ToolStripMenuItem
+    Friend WithEvents miSoundShowInExplorer As ToolStripMenuItem
+    Friend WithEvents miSoundDelete As ToolStripMenuItem
+    Friend WithEvents LevelMeter1 As LevelMeter
+    Friend WithEvents SpectrumControl1 As SpectrumControl
+    Friend WithEvents WaveformControl1 As WaveformControl
+    Friend WithEvents VolumeSlider1 As VolumeSlider
+    Friend WithEvents tmrUpdate As Timer
+    Friend WithEvents lblVolumeValue As Label
+    Friend WithEvents Button5 As Button
+    Friend WithEvents Button6 As Button
+    Friend WithEvents TableLayoutPanel1 As TableLayoutPanel
+    Friend WithEvents Label1 As Label
+    Friend WithEvents Panel2 As Panel
+    Friend WithEvents dgvLyrics As DataGridView
+    Friend WithEvents colTime As DataGridViewTextBoxColumn
+    Friend WithEvents colLyricText As DataGridViewTextBoxColumn
+    Friend WithEvents TableLayoutPanel4 As TableLayoutPanel
+    Friend WithEvents Splitter1 As Splitter
+    Friend WithEvents Button8 As Button
+End Class

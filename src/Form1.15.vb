@@ -184,28 +184,6 @@ Partial Public Class Form1
         End Using
     End Function
 
-    Private Async Sub Button8_Click(sender As Object, e As EventArgs) Handles Button8.Click
-        Dim item As SoundItem = _currentItem
-        ' An empty path is passed when there is no current item or its file is missing.
-        Dim audioPath As String = If(item IsNot Nothing AndAlso File.Exists(item.FilePath), item.FilePath, "")
-        Dim lyricsPath As String = If(item IsNot Nothing AndAlso File.Exists(item.LyricsFile), item.LyricsFile, "")
-        Dim lyricsSavePath As String = lyricsPath
-        Using dlg As New LyricSyncForm(audioPath, lyricsSavePath)
-            dlg.ShowDialog(Me)
-            ' Save and reload only if a lyrics file exists after the dialog closes; otherwise
-            ' nothing changes.
-            If item IsNot Nothing AndAlso File.Exists(lyricsSavePath) Then
-                Dim btn As Button = FindButtonForItem(item)
-                If btn IsNot Nothing Then btn.Invalidate()
-                BankManager.SavePages(_pages)
-                If FindPlayerForItem(item) IsNot Nothing Then
-                    Await LoadLyricsForItemAsync(item, -1)
-                End If
-                Label5.Text = "歌词对时已保存：" & Path.GetFileName(lyricsSavePath)
-            End If
-        End Using
-    End Sub
-
     Private Async Sub Button12_Click(sender As Object, e As EventArgs) Handles Button12.Click
         Await PerformLoginAsync()
     End Sub

@@ -797,4 +797,18 @@ Partial Public Class Form1
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Note name with octave, middle C (60) being C4; "-" outside 0..127.
+    ''' </summary>
+    Private Function GetMidiNoteName(note As Integer) As String
+        If note < 0 OrElse note > 127 Then Return "-"
+        Dim names As String() = {"C", "C#", "D", "D#", "E", "F", "F#", "G", "G#", "A", "A#", "B"}
+        Return names(note Mod 12) & (note \ 12 - 1).ToString()
+    End Function
+
+    Private Sub UpdateSpectrumDisplay(e As SpectrumUpdatedEventArgs)
+        If e Is Nothing OrElse Not _spectrumEnabled Then Return
+        SpectrumControl1.Update(e.Levels)
+    End Sub
+
 End Class

@@ -697,4 +697,326 @@ Partial Public Class Form1
         Return True
     End Function
 
+    Private Sub ApplyVolumeToAll()
+        Dim vol As Single = 1.0F
+        If VolumeSlider1 IsNot Nothing Then
+            ' The slider range 0–100 maps to a gain of 0–1. For example, 75 gives 0.75. Values
+            ' outside the range are clamped.
+            vol = Math.Max(0.0F, Math.Min(1.0F, VolumeSlider1.Value / 100.0F))
+        End If
+        For Each p In _activePlayers
+            Try
+                If p.VolumeProvider IsNot Nothing Then p.VolumeProvider.Volume = vol
+            Catch
+            End Try
+        Next
+    End Sub
+
+    Private Sub Button9_Click(sender As Object, e As EventArgs) Handles Button9.Click
+        ShowDeviceSettingsDialog()
+    End Sub
+
+    Private Sub ShowDeviceSettingsDialog()
+        Using dlg As New DeviceSettingsForm(_outputDeviceName, _midiInputDeviceName, _midiOutputDeviceName, _lyricsAutoPlayEnabled, _midiCenterNote, _mtcFps, _topMostEnabled, _spectrumEnabled, _waveformEnabled, _lyricsListEnabled)
+            AddHandler dlg.AudioOutputDeviceChanged, AddressOf DeviceSettingsForm_AudioOutputDeviceChanged
+            AddHandler dlg.MidiInputDeviceChanged, AddressOf DeviceSettingsForm_MidiInputDeviceChanged
+            AddHandler dlg.MidiOutputDeviceChanged, AddressOf DeviceSettingsForm_MidiOutputDeviceChanged
+            AddHandler dlg.LyricsAutoPlayChanged, AddressOf DeviceSettingsForm_LyricsAutoPlayChanged
+            AddHandler dlg.MidiCenterNoteChanged, AddressOf DeviceSettingsForm_MidiCenterNoteChanged
+            AddHandler dlg.MtcFpsChanged, AddressOf DeviceSettingsForm_MtcFpsChanged
+            AddHandler dlg.TopMostChanged, AddressOf DeviceSettingsForm_TopMostChanged
+            AddHandler dlg.SpectrumEnabledChanged, AddressOf DeviceSettingsForm_SpectrumEnabledChanged
+            AddHandler dlg.WaveformEnabledChanged, AddressOf DeviceSettingsForm_WaveformEnabledChanged
+            AddHandler dlg.LyricsListEnabledChanged, AddressOf DeviceSettingsForm_LyricsListEnabledChanged
+
+            dlg.ShowDialog(Me)
+        End Using
+    End Sub
+
+    Protected Overrides Sub WndProc(ByRef m As Message)
+        If m.Msg = WM_DEVICECHANGE Then
+            Dim eventId As Integer = CInt(m.WParam)
+            Dim shouldRefresh As Boolean = False
+
+            Select Case eventId
+                ' A generic node change always triggers a refresh. Arrival and removal count only
+                ' for volume-class device interfaces.
+                Case DBT_DEVNODES_CHANGED
+                    shouldRefresh = True
+                Case DBT_DEVICEARRIVAL, DBT_DEVICEREMOVECOMPLETE
+                    If m.LParam <> IntPtr.Zero Then
+                        Try
+                            ' Reads only the common header first. The larger interface structure
+                            ' is read only once the device type confirms that layout.
+                            Dim hdr As DEV_BROADCAST_HDR = Marshal.PtrToStructure(Of DEV_BROADCAST_HDR)(m.LParam)
+                            If hdr.dbch_devicetype = DBT_DEVTYP_DEVICEINTERFACE Then
+                                Dim iface As DEV_BROADCAST_DEVICEINTERFACE = Marshal.PtrToStructure(Of DEV_BROADCAST_DEVICEINTERFACE)(m.LParam)
+                                If iface.dbcc_classguid = GUID_DEVINTERFACE_VOLUME Then
+                                    shouldRefresh = True
+                                End If
+                            End If
+                        Catch
+                            ' ignore parsing errors
+                        End Try
+                    End If
+            End Select
+
+            If shouldRefresh Then
+                ScheduleOutputDeviceRefresh()
+            End If
+        End If
+        ' The base handler always runs, so other messages and the default device-change handling
+        ' are not lost.
+        MyBase.WndProc(m)
+    End Sub
+
+    Private Sub ScheduleOutputDeviceRefresh()
+        Dim nowTick As Long = Stopwatch.GetTimestamp()
+        ' Converts the stopwatch tick difference to milliseconds. At a frequency of 10,000,000, a
+        ' difference of 3,000,000 ticks is 300 ms, which is ignored. Bursts of device messages
+        ' within 500 ms cause only one refresh, and the timestamp moves only when a refresh
+        ' actually runs.
+        Dim elapsed As Long = (nowTick - _lastDeviceChangeTick) * 1000 \ Stopwatch.Frequency
+        If elapsed < 500 Then Return
+        _lastDeviceChangeTick = nowTick
+        RefreshOutputDeviceList(False)
+    End Sub
+
+    Private Sub RefreshOutputDeviceList(Optional recreatePlayers As Boolean = False)
+        If Me.IsDisposed OrElse Not Me.IsHandleCreated Then Return
+        ' Device messages and callbacks may come from another thread. The work is re-posted to the
+        ' UI thread before touching controls or players.
+        If Me.InvokeRequired Then
+            Me.BeginInvoke(Sub() RefreshOutputDeviceList(recreatePlayers))
+            Return
+        End If
+        Dim newCount As Integer = WaveOut.DeviceCount
+        ' With an unchanged device count, nothing is re-resolved, unless the caller asks for the
+        ' players to be recreated.
+        If Not recreatePlayers AndAlso newCount = _outputDeviceCount Then
+            Return
+        End If
+        _outputDeviceCount = newCount
+
+        Dim newDeviceId As Integer = FindOutputDevice(_outputDeviceName)
+        ' Falls back to device 0 only when no device was ever configured. A configured device that
+        ' has vanished stays at -1, which means output is disabled.
+        If newDeviceId < 0 AndAlso Not _audioDeviceConfigured AndAlso newCount > 0 Then
+            newDeviceId = 0
+            _outputDeviceName = WaveOut.GetCapabilities(newDeviceId).ProductName
+            _audioDeviceConfigured = True
+        End If
+        Dim deviceChanged As Boolean = (_currentOutputDeviceId <> newDeviceId)
+        _currentOutputDeviceId = newDeviceId
+
+        SaveAudioDeviceSettings()
+
+        ' The device-change path passes False, so it only records the new device id and saves it.
+        ' Players are recreated only when the caller asks for it.
+        If Not recreatePlayers Then Return
+        If deviceChanged AndAlso _activePlayers.Count > 0 Then
+            If _currentOutputDeviceId < 0 Then
+                StopAllPlayback(False)
+                Label5.Text = "声卡输出已禁用"
+            Else
+                ' Iterates a copy, so the loop stays valid even if _activePlayers changes while
+                ' outputs are rebuilt.
+                Dim playersCopy = _activePlayers.ToArray()
+                For Each info In playersCopy
+                    If info Is Nothing OrElse info.WaveOut Is Nothing Then Continue For
+                    ' Passes 1 to resume playback after switching, and 0 to leave a paused or
+                    ' stopped player idle.
+                    Dim wasPlaying As Integer = If(info.IsPaused OrElse info.IsStopped, 0, 1)
+                    Try
+                        RecreatePlayerOutput(info, wasPlaying)
+                    Catch ex As Exception
+                        Label5.Text = "切换声卡失败：" & ex.Message
+                    End Try
+                Next
+            End If
+        End If
+    End Sub
+
+    Private Function FindOutputDevice(name As String) As Integer
+        If String.IsNullOrEmpty(name) Then Return -1
+        For devId As Integer = 0 To WaveOut.DeviceCount - 1
+            ' Names match without regard to case. With duplicate names, the lowest device id wins.
+            ' An empty name or no match gives -1.
+            If String.Equals(WaveOut.GetCapabilities(devId).ProductName, name, StringComparison.OrdinalIgnoreCase) Then
+                Return devId
+            End If
+        Next
+        Return -1
+    End Function
+
+    Private Function GetSmoothPos(p As PlayerInfo) As Double
+        If p Is Nothing OrElse p.Reader Is Nothing Then Return 0.0
+        Dim raw As Double = p.Reader.CurrentTime.TotalSeconds
+
+        If raw < 0 Then
+            raw = 0.0
+        End If
+        ' A negative SmoothPosPrevRaw means no sample has been taken yet, so the first call starts
+        ' the anchor.
+        If p.SmoothPosPrevRaw < 0 Then
+            p.SmoothPosAnchor = raw
+            p.SmoothPosSW.Restart()
+            p.SmoothPosPrevRaw = raw
+            Return raw
+        End If
+
+        ' The reader position advances in steps. A rise of more than 0.1 ms moves the anchor to
+        ' the new value. A backward jump does not, so a seek should go through ResetSmoothPos.
+        If raw > p.SmoothPosPrevRaw + 0.0001 Then
+            p.SmoothPosAnchor = raw
+            p.SmoothPosSW.Restart()
+            p.SmoothPosPrevRaw = raw
+            Return raw
+        End If
+
+        ' Between steps, the position is estimated from the stopwatch and held to at most 0.25 s
+        ' ahead of raw. For example, anchor 10.0 and raw 10.0 give 10.1 after 0.1 s, but only
+        ' 10.25 after 0.4 s.
+        Dim estimated As Double = p.SmoothPosAnchor + p.SmoothPosSW.Elapsed.TotalSeconds
+        If estimated > raw + 0.25 Then
+            estimated = raw + 0.25
+        End If
+        Return estimated
+    End Function
+
+    Private Sub ResetSmoothPos(p As PlayerInfo, pos As Double)
+        If p Is Nothing Then Return
+        p.SmoothPosAnchor = pos
+        p.SmoothPosSW.Restart()
+        p.SmoothPosPrevRaw = pos
+    End Sub
+
+    Private Sub Button8_Click(sender As Object, e As EventArgs) Handles Button8.Click
+        Dim item As SoundItem = _currentItem
+        ' An empty path is passed when there is no current item or its file is missing.
+        Dim audioPath As String = If(item IsNot Nothing AndAlso File.Exists(item.FilePath), item.FilePath, "")
+        Dim lyricsPath As String = If(item IsNot Nothing AndAlso File.Exists(item.LyricsFile), item.LyricsFile, "")
+        Dim lyricsSavePath As String = lyricsPath
+        Using dlg As New LyricSyncForm(audioPath, lyricsSavePath)
+            dlg.ShowDialog(Me)
+            ' Save and reload only if a lyrics file exists after the dialog closes; otherwise
+            ' nothing changes.
+            If item IsNot Nothing AndAlso File.Exists(lyricsSavePath) Then
+                Dim btn As Button = FindButtonForItem(item)
+                If btn IsNot Nothing Then btn.Invalidate()
+                BankManager.SavePages(_pages)
+                If FindPlayerForItem(item) IsNot Nothing Then
+                    LoadLyricsForItem(item, -1)
+                End If
+                Label5.Text = "歌词对时已保存：" & Path.GetFileName(lyricsSavePath)
+            End If
+        End Using
+    End Sub
+
+    Private Sub UpdateItemSpeed(item As SoundItem)
+        For Each pi In _activePlayers
+            If pi.Item Is item AndAlso pi.PitchShifter IsNot Nothing Then
+                pi.PitchShifter.TempoScale = item.SpeedRatio
+                pi.PitchShifter.IsBypassed = (item.PitchSemitones = 0 AndAlso item.SpeedRatio = 1.0)
+            End If
+        Next
+        FindButtonForItem(item)?.Invalidate()
+    End Sub
+
+    Private Sub UpdateItemPitch(item As SoundItem)
+        For Each pi In _activePlayers
+            If pi.Item Is item AndAlso pi.PitchShifter IsNot Nothing Then
+                pi.PitchShifter.PitchScale = Math.Pow(2, item.PitchSemitones / 12.0)
+                pi.PitchShifter.IsBypassed = (item.PitchSemitones = 0 AndAlso item.SpeedRatio = 1.0)
+            End If
+        Next
+        FindButtonForItem(item)?.Invalidate()
+    End Sub
+
+    Private Sub DeviceSettingsForm_AudioOutputDeviceChanged(sender As Object, e As EventArgs)
+        _outputDeviceName = DirectCast(sender, DeviceSettingsForm).AudioOutputDeviceName
+        _audioDeviceConfigured = True
+        RefreshOutputDeviceList(True)
+    End Sub
+
+    Private Sub DeviceSettingsForm_MidiInputDeviceChanged(sender As Object, e As EventArgs)
+        _midiInputDeviceName = DirectCast(sender, DeviceSettingsForm).MidiInputDeviceName
+        _midiInputConfigured = True
+        OpenMidiInput(FindMidiInputDevice(_midiInputDeviceName))
+        SaveMidiDeviceSettings()
+    End Sub
+
+    Private Sub DeviceSettingsForm_MidiOutputDeviceChanged(sender As Object, e As EventArgs)
+        _midiOutputDeviceName = DirectCast(sender, DeviceSettingsForm).MidiOutputDeviceName
+        _midiOutputConfigured = True
+        OpenMidiOutput(FindMidiOutputDevice(_midiOutputDeviceName))
+        SaveMidiDeviceSettings()
+    End Sub
+
+    Private Sub DeviceSettingsForm_LyricsAutoPlayChanged(sender As Object, e As EventArgs)
+        _lyricsAutoPlayEnabled = DirectCast(sender, DeviceSettingsForm).LyricsAutoPlayEnabled
+        SaveLyricsAutoPlaySetting()
+    End Sub
+
+    Private Sub DeviceSettingsForm_MidiCenterNoteChanged(sender As Object, e As EventArgs)
+        _midiCenterNote = DirectCast(sender, DeviceSettingsForm).MidiCenterNote
+        SaveMidiDeviceSettings()
+    End Sub
+
+    Private Sub DeviceSettingsForm_MtcFpsChanged(sender As Object, e As EventArgs)
+        _mtcFps = DirectCast(sender, DeviceSettingsForm).MtcFps
+        SaveMidiDeviceSettings()
+    End Sub
+
+    Private Sub DeviceSettingsForm_TopMostChanged(sender As Object, e As EventArgs)
+        _topMostEnabled = DirectCast(sender, DeviceSettingsForm).TopMostEnabled
+        TopMost = _topMostEnabled
+        SaveCurrentUiState()
+    End Sub
+
+    Private Sub DeviceSettingsForm_SpectrumEnabledChanged(sender As Object, e As EventArgs)
+        _spectrumEnabled = DirectCast(sender, DeviceSettingsForm).SpectrumEnabled
+        If Not _spectrumEnabled Then SpectrumControl1.Reset()
+        SaveCurrentUiState()
+    End Sub
+
+    Private Sub DeviceSettingsForm_WaveformEnabledChanged(sender As Object, e As EventArgs)
+        _waveformEnabled = DirectCast(sender, DeviceSettingsForm).WaveformEnabled
+        If Not _waveformEnabled Then WaveformControl1.Reset()
+        SaveCurrentUiState()
+    End Sub
+
+    Private Sub DeviceSettingsForm_LyricsListEnabledChanged(sender As Object, e As EventArgs)
+        _lyricsListEnabled = DirectCast(sender, DeviceSettingsForm).LyricsListEnabled
+        If Not _lyricsListEnabled Then TableLayoutPanel4.Visible = False
+        SaveCurrentUiState()
+    End Sub
+
+    Private Sub Button16_Click(sender As Object, e As EventArgs) Handles Button16.Click
+        If _searchForm Is Nothing OrElse _searchForm.IsDisposed Then
+            _searchForm = New Search With {.OwnerForm = Me}
+        End If
+        If Not _searchForm.Visible Then _searchForm.Show(Me)
+        _searchForm.ActivateSearchBox()
+    End Sub
+
+    Private Sub Button17_Click(sender As Object, e As EventArgs) Handles Button17.Click
+        MiClearPage_Click(sender, e)
+    End Sub
+
+    Friend Function GetAllPages() As List(Of List(Of SoundBank))
+        Return _pages
+    End Function
+
+    ''' <summary>Shows the item's page and bank and selects its button (Search window).</summary>
+    Friend Sub LocateSoundItem(bank As SoundBank, item As SoundItem)
+        SwitchToBank(bank)
+        SetKeyboardSelection(FindButtonForItem(item))
+    End Sub
+
+    Friend Sub PlayLocatedSoundItem(item As SoundItem)
+        Dim btn As Button = FindButtonForItem(item)
+        If btn IsNot Nothing Then SoundButton_Click(btn, EventArgs.Empty)
+    End Sub
+
 End Class

@@ -122,7 +122,7 @@ Public Class TitleBarControl
                             Dim maxSubW As Single = Math.Max(0.0F, btnStartX - subX - 8.0F)
 
                             If maxSubW > 0 Then
-                                Dim sb As New Text.StringBuilder()
+                                Dim sb As New System.Text.StringBuilder()
                                 ' Longer prefixes are measured until one no longer fits. The text
                                 ' is cut after the last whole character that fits, and no ellipsis
                                 ' is added.

@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("RubberBand"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+b8ff121eb6d552ccb7775d2d6308624e3d4efed4"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+90079c41a9ce481705b4a148de66b4b0c4ecf5df"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("RubberBand"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("RubberBand"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 

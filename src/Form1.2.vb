@@ -76,7 +76,7 @@ Partial Public Class Form1
 
     Private Function TrySyncRegistrationFromServer() As Boolean
         Try
-            Dim url As String = "https://registration-service.example/pay_api.php?action=check_registration&client_id=" & Uri.EscapeDataString(hdsnzcm)
+            Dim url As String = PayApiBase & "?action=check_registration&client_id=" & Uri.EscapeDataString(hdsnzcm)
             Using client As New HttpClient()
                 client.Timeout = TimeSpan.FromSeconds(5)
                 Dim response As String = client.GetStringAsync(url).GetAwaiter().GetResult()

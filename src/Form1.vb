@@ -187,7 +187,7 @@ Partial Public Class Form1
 
     Private Const AUDIO_FILTER As String = "音频文件 (*.mp3;*.wav;*.wma;*.aac;*.m4a;*.flac;*.ogg;*.aiff;*.mid;*.mp4;*.opus)|*.mp3;*.wav;*.wma;*.aac;*.m4a;*.flac;*.ogg;*.aiff;*.mid;*.mp4;*.opus|所有文件 (*.*)|*.*"
 
-    Private Const PayApiBase As String = "https://payments.example/pay_api.php"
+    Private Shared ReadOnly PayApiBase As String = If(Configuration.ConfigurationManager.AppSettings("PayApiBase"), "https://payments.example/pay_api.php")
 
     ''' <summary>
     ''' In 100 ns TimeSpan ticks, 10,000,000 ticks is one second.

@@ -7,7 +7,7 @@ Imports System.Text
 Imports Microsoft.Win32
 
 Public Class pay
-    Public Const ApiBase As String = "https://pay.example/pay_api.php"
+    Public Shared ReadOnly ApiBase As String = If(Configuration.ConfigurationManager.AppSettings("PayApiBase"), "https://pay.example/pay_api.php")
     Public Const RegSubKey As String = "SoftWare\ledsys"
     Public Const RegValueName As String = "HDSN_Player"
     Private Const WaitSeconds As Integer = 6

@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("NAudio.WinMM"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("2.2.1.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+53a8369c5286105119984f087e98e5cbcc7af61a"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+32279b5426a8367f12af0ac825a4f8e595e955d7"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("NAudio.WinMM"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("NAudio.WinMM"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("2.2.1.0")> 

@@ -1,0 +1,128 @@
+Imports System.Reflection
+Imports NAudio.Wave
+Imports NAudio.Wave.SampleProviders
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+<CollectionDefinition("app")>
+Public Class AppCollection
+    Implements ICollectionFixture(Of AppFixture)
+End Class
+
+''' <summary>
+''' Starts the program as its start does (the My application makes Form1 the main form) on a UI
+''' thread of its own, with the registry in a fresh folder and the donation-server stand-in on
+''' 127.0.0.1 (tests' App.config), and passes the donation dialog as a user does: waits out its
+''' countdown and presses "继续使用".
+''' </summary>
+Public Class AppFixture
+    Implements IDisposable
+
+    Public ReadOnly Form As GaltaTec.Form1
+    Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "galtatec-tests-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly PayShown As Boolean
+
+    Public Sub New()
+        IO.Directory.CreateDirectory(Dir)
+        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Dir, "registry"))
+        File.Delete(Path.Combine(Application.StartupPath, "默认工程.xml"))
+        Dim server As New GaltaTec.PayServer(18765)
+        Dim uiThread As New Thread(Sub() GaltaTec.My.MyProject.Application.Run(New String() {})) With {.IsBackground = True}
+        uiThread.SetApartmentState(ApartmentState.STA)
+        uiThread.Start()
+        Form = WaitFor(Function() Application.OpenForms.OfType(Of GaltaTec.Form1)().FirstOrDefault())
+        Dim p = WaitFor(Function() Application.OpenForms.OfType(Of GaltaTec.pay)().FirstOrDefault())
+        PayShown = p IsNot Nothing
+        WaitFor(Function() OnUi(p, Function() p.Button1.Enabled AndAlso p.Button1.Text = "继续使用"), 20000)
+        OnUi(p, Sub() p.Button1.PerformClick())
+        WaitFor(Function() UI(Function() Form.Enabled))
+    End Sub
+
+    Public Shared Function WaitFor(Of T)(probe As Func(Of T), Optional ms As Integer = 15000) As T
+        Dim sw = Stopwatch.StartNew()
+        Do
+            Dim v As T = Nothing
+            Try
+                v = probe()
+            Catch ex As InvalidOperationException
+            End Try
+            If v IsNot Nothing AndAlso Not v.Equals(False) Then Return v
+            If sw.ElapsedMilliseconds > ms Then Return v
+            Thread.Sleep(50)
+        Loop
+    End Function
+
+    Public Shared Function OnUi(Of T)(c As Control, f As Func(Of T)) As T
+        Return DirectCast(c.Invoke(f), T)
+    End Function
+
+    Public Shared Sub OnUi(c As Control, a As Action)
+        c.Invoke(a)
+    End Sub
+
+    Public Function UI(Of T)(f As Func(Of T)) As T
+        Return OnUi(Form, f)
+    End Function
+
+    Public Sub UI(a As Action)
+        OnUi(Form, a)
+    End Sub
+
+    ''' <summary>Reads a private field of Form1 on the UI thread.</summary>
+    Public Function Field(Of T)(name As String) As T
+        Dim fi = GetType(GaltaTec.Form1).GetField(name, BindingFlags.Instance Or BindingFlags.Static Or BindingFlags.NonPublic)
+        Return UI(Function() DirectCast(fi.GetValue(If(fi.IsStatic, Nothing, Form)), T))
+    End Function
+
+    ''' <summary>Calls a private member of Form1 on the UI thread.</summary>
+    Public Function Ask(name As String, ParamArray args As Object()) As Object
+        Dim mi = GetType(GaltaTec.Form1).GetMethods(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).
+            First(Function(m) m.Name = name AndAlso m.GetParameters().Length >= args.Length)
+        Dim full = args.Concat(mi.GetParameters().Skip(args.Length).Select(Function(p) p.DefaultValue)).ToArray()
+        Return UI(Function() mi.Invoke(Form, full))
+    End Function
+
+    ''' <summary>
+    ''' Starts trigger on the UI thread without waiting for it, waits for the window it opens and runs
+    ''' handle on that window's thread; returns when trigger has finished.
+    ''' </summary>
+    Public Sub WithDialog(trigger As Action, handle As Action(Of Form))
+        Dim before = UI(Function() Application.OpenForms.Cast(Of Form)().ToList())
+        Dim done = Form.BeginInvoke(trigger)
+        Dim dlg = WaitFor(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) Not before.Contains(f) AndAlso f.Visible))
+        Assert.NotNull(dlg)
+        dlg.Invoke(Sub() handle(dlg))
+        Assert.True(done.AsyncWaitHandle.WaitOne(15000), "the dialog's caller did not return")
+        Form.EndInvoke(done)
+    End Sub
+
+    ''' <summary>Clicks the button with this text in a dialog's controls.</summary>
+    Public Shared Sub Click(dlg As Form, text As String)
+        Find(Of Button)(dlg, Function(b) b.Text = text).PerformClick()
+    End Sub
+
+    Public Shared Function Find(Of T As Control)(root As Control, Optional match As Func(Of T, Boolean) = Nothing) As T
+        For Each c As Control In root.Controls
+            Dim hit = TryCast(c, T)
+            If hit IsNot Nothing AndAlso (match Is Nothing OrElse match(hit)) Then Return hit
+            Dim inner = Find(c, match)
+            If inner IsNot Nothing Then Return inner
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>Writes a stereo 44.1 kHz sine wave file of the given length (silence where hz = 0).</summary>
+    Public Function MakeWave(name As String, seconds As Double, Optional hz As Double = 440) As String
+        Dim file = Path.Combine(Dir, name & ".wav")
+        Dim gen As New SignalGenerator(44100, 2) With {.Frequency = hz, .Gain = If(hz > 0, 0.5, 0)}
+        WaveFileWriter.CreateWaveFile16(file, gen.Take(TimeSpan.FromSeconds(seconds)))
+        Return file
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            UI(Sub() Form.Close())
+        Catch
+        End Try
+    End Sub
+End Class

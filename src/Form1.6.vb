@@ -560,6 +560,12 @@ Partial Public Class Form1
             Dim meterSource As NAudio.Wave.ISampleProvider = reader.ToSampleProvider()
             ' The meter updates every 256 samples.
             newPlayer.Metering = New MeteringSampleProvider(meterSource, 256)
+            Dim meteredPlayer As PlayerInfo = newPlayer
+            AddHandler newPlayer.Metering.StreamVolume, Sub(s, ev)
+                                                            meteredPlayer.ChannelCount = ev.MaxSampleValues.Length
+                                                            meteredPlayer.LeftPeak = ev.MaxSampleValues(0)
+                                                            If ev.MaxSampleValues.Length >= 2 Then meteredPlayer.RightPeak = ev.MaxSampleValues(1)
+                                                        End Sub
 
             ' PitchScale is 2^(semitones/12): +12 gives 2.0, -12 gives 0.5 and +7 gives about
             ' 1.498. The shifter is bypassed only when pitch is 0 and speed is exactly 1.0.

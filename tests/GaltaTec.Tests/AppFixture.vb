@@ -101,6 +101,12 @@ Public Class AppFixture
         Find(Of Button)(dlg, Function(b) b.Text = text).PerformClick()
     End Sub
 
+    ''' <summary>A mouse click on a control (the sound buttons take no focus, so PerformClick skips them).</summary>
+    Public Sub MouseClick(c As Control)
+        Dim onClick = GetType(Control).GetMethod("OnClick", BindingFlags.Instance Or BindingFlags.NonPublic)
+        UI(Sub() onClick.Invoke(c, {EventArgs.Empty}))
+    End Sub
+
     Public Shared Function Find(Of T As Control)(root As Control, Optional match As Func(Of T, Boolean) = Nothing) As T
         For Each c As Control In root.Controls
             Dim hit = TryCast(c, T)

@@ -128,20 +128,21 @@ Namespace NAudio.Wave
                 Loop
             Catch e As Exception
                 ex = e
-            Finally
-                SyncLock _gate
-                    If _thread Is Thread.CurrentThread Then
-                        _state = PlaybackState.Stopped
-                        _thread = Nothing
-                    End If
-                End SyncLock
             End Try
+            ' The end is reported on the creating thread's context before the state turns to
+            ' Stopped, so the program's stop handler runs before anything polling the state.
             Dim args As New StoppedEventArgs(ex)
             If _syncContext Is Nothing Then
                 RaiseEvent PlaybackStopped(Me, args)
             Else
-                _syncContext.Post(Sub(state) RaiseEvent PlaybackStopped(Me, args), Nothing)
+                _syncContext.Send(Sub(state) RaiseEvent PlaybackStopped(Me, args), Nothing)
             End If
+            SyncLock _gate
+                If _thread Is Thread.CurrentThread Then
+                    _state = PlaybackState.Stopped
+                    _thread = Nothing
+                End If
+            End SyncLock
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

@@ -117,6 +117,44 @@ Public Class AppFixture
         Return Nothing
     End Function
 
+    ''' <summary>Adds a bank through the list menu's name prompt and drops the files on the button panel.</summary>
+    Public Function NewBankWith(name As String, ParamArray files As String()) As GaltaTec.SoundBank
+        WithDialog(Sub() Form.miAddBank.PerformClick(),
+                   Sub(d)
+                       Find(Of TextBox)(d).Text = name
+                       Click(d, "确定")
+                   End Sub)
+        UI(Sub()
+               Dim pt = Form.Panel1.PointToScreen(New Point(10, 10))
+               Dim data As New DataObject(DataFormats.FileDrop, files)
+               Ask("Panel1_DragDrop", Form.Panel1, New DragEventArgs(data, 0, pt.X, pt.Y, DragDropEffects.Copy, DragDropEffects.Copy))
+           End Sub)
+        Return Field(Of GaltaTec.SoundBank)("_currentBank")
+    End Function
+
+    Public Function ButtonOf(item As GaltaTec.SoundItem) As Button
+        Return DirectCast(Ask("FindButtonForItem", item), Button)
+    End Function
+
+    Public Function Players() As List(Of GaltaTec.PlayerInfo)
+        Return UI(Function() Field(Of List(Of GaltaTec.PlayerInfo))("_activePlayers").ToList())
+    End Function
+
+    ''' <summary>Opens the sound menu on the item's button and clicks a menu item; handle gets the dialog it opens.</summary>
+    Public Sub SoundMenu(item As GaltaTec.SoundItem, menu As Func(Of GaltaTec.Form1, ToolStripMenuItem), Optional handle As Action(Of Form) = Nothing)
+        ' A right-click hands the button to the menu as its source control, then shows it.
+        Dim setSource = GetType(ContextMenuStrip).GetMethod("SetSourceControl", BindingFlags.Instance Or BindingFlags.NonPublic)
+        UI(Sub()
+               setSource.Invoke(Form.cmsSound, {ButtonOf(item)})
+               Form.cmsSound.Show(ButtonOf(item), New Point(5, 5))
+           End Sub)
+        Dim pick As Action = Sub()
+                                 Form.cmsSound.Close()
+                                 menu(Form).PerformClick()
+                             End Sub
+        If handle Is Nothing Then UI(pick) Else WithDialog(pick, handle)
+    End Sub
+
     ''' <summary>Writes a stereo 44.1 kHz sine wave file of the given length (silence where hz = 0).</summary>
     Public Function MakeWave(name As String, seconds As Double, Optional hz As Double = 440) As String
         Dim file = Path.Combine(Dir, name & ".wav")

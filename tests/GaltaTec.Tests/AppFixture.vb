@@ -87,13 +87,29 @@ Public Class AppFixture
     ''' handle on that window's thread; returns when trigger has finished.
     ''' </summary>
     Public Sub WithDialog(trigger As Action, handle As Action(Of Form))
+        Dim caller As IAsyncResult = Nothing
+        Dim dlg = OpenDialog(trigger, caller)
+        dlg.Invoke(Sub() handle(dlg))
+        AwaitCaller(caller)
+    End Sub
+
+    Public Function OpenDialog(trigger As Action, ByRef caller As IAsyncResult) As Form
         Dim before = UI(Function() Application.OpenForms.Cast(Of Form)().ToList())
-        Dim done = Form.BeginInvoke(trigger)
+        caller = Form.BeginInvoke(trigger)
         Dim dlg = WaitFor(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) Not before.Contains(f) AndAlso f.Visible))
         Assert.NotNull(dlg)
-        dlg.Invoke(Sub() handle(dlg))
-        Assert.True(done.AsyncWaitHandle.WaitOne(15000), "the dialog's caller did not return")
-        Form.EndInvoke(done)
+        Return dlg
+    End Function
+
+    Public Sub AwaitCaller(caller As IAsyncResult)
+        Assert.True(caller.AsyncWaitHandle.WaitOne(15000), "the dialog's caller did not return")
+        Form.EndInvoke(caller)
+    End Sub
+
+    ''' <summary>Stop (Button13), once the update timer has enabled it for the playing sound.</summary>
+    Public Sub StopAll()
+        WaitFor(Function() UI(Function() Form.Button13.Enabled), 3000)
+        UI(Sub() Form.Button13.PerformClick())
     End Sub
 
     ''' <summary>Clicks the button with this text in a dialog's controls.</summary>

@@ -46,7 +46,7 @@ Public Class PlaybackTests
         App.UI(Sub() F.btnPause.PerformClick())
         Assert.False(p.IsPaused)
         Assert.True(AppFixture.WaitFor(Function() App.UI(Function() p.Reader.CurrentTime > at), 3000))
-        App.UI(Sub() F.Button13.PerformClick())
+        App.StopAll()
         Assert.Empty(App.Players())
         Assert.Equal("已全部停止", App.UI(Function() F.Label5.Text))
     End Sub
@@ -60,7 +60,7 @@ Public Class PlaybackTests
         App.UI(Sub() F.Button14.PerformClick())
         App.UI(Sub() F.Button14.PerformClick())
         Assert.Same(bank.Items(2), Playing())
-        App.UI(Sub() F.Button13.PerformClick())
+        App.StopAll()
     End Sub
 
     <Fact>
@@ -123,6 +123,6 @@ Public Class PlaybackTests
                            d.Close()
                        End Sub)
         Assert.Equal(12.0F, p.Equalizer.GetBandGain(0), 1)
-        App.UI(Sub() F.Button13.PerformClick())
+        App.StopAll()
     End Sub
 End Class

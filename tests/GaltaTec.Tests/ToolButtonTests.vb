@@ -59,14 +59,14 @@ Public Class ToolButtonTests
         AppFixture.OnUi(search, Sub() onDouble.Invoke(search.dgvResult, {New DataGridViewCellEventArgs(2, 0)}))
         Assert.Same(bank.Items(0), App.Players().Single().Item)
         AppFixture.OnUi(search, Sub() search.Close())
-        App.UI(Sub() F.Button13.PerformClick())
+        App.StopAll()
     End Sub
 
     <Fact>
     Public Sub ColourResetButtonClearsPlayedMarks()
         Dim bank = App.NewBankWith("颜色", App.MakeWave("k1", 2), App.MakeWave("k2", 2))
         App.MouseClick(App.ButtonOf(bank.Items(1)))
-        App.UI(Sub() F.Button13.PerformClick())
+        App.StopAll()
         Assert.True(bank.Items(1).HasPlayed)
         App.UI(Sub() F.Button17.PerformClick())
         Assert.False(bank.Items(1).HasPlayed)
@@ -77,7 +77,7 @@ Public Class ToolButtonTests
     Public Sub TimelineButtonOpensLyricSyncWithTheCurrentSound()
         Dim bank = App.NewBankWith("时间轨", App.MakeWave("lyric-song", 3))
         App.MouseClick(App.ButtonOf(bank.Items(0)))
-        App.UI(Sub() F.Button13.PerformClick())
+        App.StopAll()
         App.WithDialog(Sub() F.Button8.PerformClick(),
                        Sub(d)
                            Assert.IsType(Of GaltaTec.LyricSyncForm)(d)

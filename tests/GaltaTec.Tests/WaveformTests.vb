@@ -39,7 +39,7 @@ Public Class WaveformTests
         Dim sec = App.UI(Function() p.Reader.CurrentTime.TotalSeconds)
         Assert.InRange(sec, 4.5, 6.0)
         Assert.InRange(Peek(Of Double)("_position"), 0.45, 0.6)
-        App.UI(Sub() App.Form.Button13.PerformClick())
+        App.StopAll()
     End Sub
 
     <Fact>
@@ -56,6 +56,6 @@ Public Class WaveformTests
         Dim p = App.Players().Single()
         Assert.InRange(p.StartSec, 2.3, 2.7)
         Assert.InRange(p.EndSec, 7.3, 7.7)
-        App.UI(Sub() App.Form.Button13.PerformClick())
+        App.StopAll()
     End Sub
 End Class

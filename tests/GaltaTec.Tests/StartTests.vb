@@ -20,3 +20,32 @@ Public Class StartTests
         End Using
     End Sub
 End Class
+
+<Collection("app")>
+Public Class DonationTests
+    Private ReadOnly App As AppFixture
+
+    Public Sub New(app As AppFixture)
+        Me.App = app
+    End Sub
+
+    <Fact>
+    Public Sub DonateShowsOrderAmountAndQrAndPollsPendingWithoutRegistering()
+        App.UI(Sub() App.Ask("ShowPayBlocking"))
+        Dim p = AppFixture.WaitFor(Function() Application.OpenForms.OfType(Of GaltaTec.pay)().FirstOrDefault())
+        Assert.False(App.UI(Function() App.Form.Enabled))
+        Assert.True(AppFixture.WaitFor(Function() AppFixture.OnUi(p, Function() p.Button2.Enabled), 10000))
+        AppFixture.OnUi(p, Sub() p.Button2.PerformClick())
+        Assert.True(AppFixture.WaitFor(Function() AppFixture.OnUi(p, Function() p.Button2.Text = "我已付款，进行审批"), 10000))
+        Assert.Equal("捐助金额：¥ 20.00", AppFixture.OnUi(p, Function() p.LabelAmount.Text))
+        Assert.NotNull(AppFixture.OnUi(p, Function() p.PictureBox1.Image))
+        AppFixture.OnUi(p, Sub() p.Button2.PerformClick())
+        Assert.True(AppFixture.WaitFor(Function() AppFixture.OnUi(p, Function() p.LabelStatus.Text.StartsWith("等待审批...（")), 10000))
+        Assert.Matches("^订单号：\d+$", AppFixture.OnUi(p, Function() p.LabelOrder.Text))
+        AppFixture.OnUi(p, Sub() p.Button1.PerformClick())
+        Assert.True(AppFixture.WaitFor(Function() App.UI(Function() App.Form.Enabled), 3000))
+        Using rk = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("SoftWare\ledsys")
+            Assert.Null(rk?.GetValue("HDSN_Player"))
+        End Using
+    End Sub
+End Class

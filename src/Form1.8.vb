@@ -247,12 +247,12 @@ Partial Public Class Form1
                 ' key. Keys.Menu is Alt.
                 If ev.KeyCode = Keys.ControlKey OrElse ev.KeyCode = Keys.ShiftKey OrElse
                    ev.KeyCode = Keys.Menu OrElse ev.KeyCode = Keys.LWin OrElse ev.KeyCode = Keys.RWin Then Return
-                ' Modifiers always come in the order Ctrl, Shift, Alt, so pressing Shift+Ctrl+F5
-                ' is stored as "Ctrl+Shift+F5".
+                ' Modifiers always come in the order Ctrl, Alt, Shift, the order KeyDataToString
+                ' matches in, so pressing Shift+Ctrl+F5 is stored as "Ctrl+Shift+F5".
                 Dim parts As New List(Of String)
                 If ev.Control Then parts.Add("Ctrl")
-                If ev.Shift Then parts.Add("Shift")
                 If ev.Alt Then parts.Add("Alt")
+                If ev.Shift Then parts.Add("Shift")
                 parts.Add(ev.KeyCode.ToString())
                 result = String.Join("+", parts)
                 ' Setting DialogResult closes the modal dialog. Closing it any other way leaves

@@ -1,0 +1,86 @@
+Imports System.Reflection
+
+<Collection("app")>
+Public Class GridTests
+    Private ReadOnly App As AppFixture
+
+    Public Sub New(app As AppFixture)
+        Me.App = app
+    End Sub
+
+    Private Function F() As GaltaTec.Form1
+        Return App.Form
+    End Function
+
+    Private Shared Sub Mouse(c As Control, name As String, x As Integer, y As Integer)
+        GetType(Control).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, {New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)})
+    End Sub
+
+    Private Function Key(k As Keys) As Boolean
+        Dim msg As New Message()
+        Return CBool(App.Ask("ProcessCmdKey", msg, k))
+    End Function
+
+    <Fact>
+    Public Sub SortModeDragMovesAButtonToAnotherCellAndResetRestoresTheGrid()
+        Dim bank = App.NewBankWith("排序", App.MakeWave("d1", 1), App.MakeWave("d2", 1))
+        Dim a = bank.Items(0)
+        Assert.Equal(New Point(0, 0), New Point(a.GridX, a.GridY))
+        App.UI(Sub() F.Button10.PerformClick())
+        Try
+            Dim btn = App.ButtonOf(a)
+            App.UI(Sub()
+                       Cursor.Position = btn.PointToScreen(New Point(10, 10))
+                       Mouse(btn, "OnMouseDown", 10, 10)
+                       ' Two cells down, three to the right.
+                       Cursor.Position = btn.PointToScreen(New Point(10 + 3 * 160, 10 + 2 * 94))
+                       Mouse(btn, "OnMouseMove", 10 + 3 * 160, 10 + 2 * 94)
+                       Mouse(btn, "OnMouseUp", 10 + 3 * 160, 10 + 2 * 94)
+                   End Sub)
+            Assert.Equal(New Point(3, 2), New Point(a.GridX, a.GridY))
+            ' Clicks in sort mode do not play.
+            App.MouseClick(btn)
+            Assert.Empty(App.Players())
+        Finally
+            App.UI(Sub() F.Button10.PerformClick())
+        End Try
+        App.UI(Sub() F.重置按钮位置ToolStripMenuItem.PerformClick())
+        Assert.Equal(New Point(0, 0), New Point(a.GridX, a.GridY))
+        Assert.Equal(New Point(1, 0), New Point(bank.Items(1).GridX, bank.Items(1).GridY))
+    End Sub
+
+    <Fact>
+    Public Sub ArrowKeysMoveTheSelectionAndEnterPlaysIt()
+        Dim bank = App.NewBankWith("键盘", App.MakeWave("k1", 3), App.MakeWave("k2", 3), App.MakeWave("k3", 3))
+        Assert.True(Key(Keys.Right))
+        Assert.Same(App.ButtonOf(bank.Items(0)), App.Field(Of Button)("_kbSelectedBtn"))
+        Key(Keys.Right)
+        Key(Keys.Right)
+        Key(Keys.Left)
+        Assert.Same(App.ButtonOf(bank.Items(1)), App.Field(Of Button)("_kbSelectedBtn"))
+        Assert.True(Key(Keys.Enter))
+        Assert.Same(bank.Items(1), App.Players().Single().Item)
+        App.StopAll()
+    End Sub
+
+    <Fact>
+    Public Sub MissingAudioFileIsMarkedByTheTimer()
+        Dim path = App.MakeWave("gone", 1)
+        Dim bank = App.NewBankWith("丢失", path)
+        File.Delete(path)
+        Assert.True(AppFixture.WaitFor(Function() bank.Items(0).HasAudioFileError, 8000))
+        App.MouseClick(App.ButtonOf(bank.Items(0)))
+        Assert.Empty(App.Players())
+        Assert.Equal("无法播放，音频文件不存在", App.UI(Function() F.Label5.Text))
+    End Sub
+
+    <Fact>
+    Public Sub MouseWheelScrollsAGridTallerThanThePanel()
+        Dim files = Enumerable.Range(1, 60).Select(Function(i) App.MakeWave("w" & i, 0.05)).ToArray()
+        App.NewBankWith("滚动", files)
+        Dim scroll = App.Field(Of VScrollBar)("_vScroll")
+        Assert.True(App.UI(Function() scroll.Visible))
+        App.UI(Sub() App.Ask("ButtonArea_MouseWheel", F.ButtonCanvas, New MouseEventArgs(MouseButtons.None, 0, 5, 5, -120)))
+        Assert.True(App.UI(Function() scroll.Value > 0 AndAlso F.ButtonCanvas.Top = -scroll.Value))
+    End Sub
+End Class

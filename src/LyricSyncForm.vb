@@ -986,10 +986,11 @@ Public Class LyricSyncForm
                 Dim ms As Integer = 0
                 If TryParseTimestamp(CStr(dgvLyrics.Rows(e.RowIndex).Cells(e.ColumnIndex).Value), ms) Then
                     row.StartMs = ms
-                    dgvLyrics.Rows(e.RowIndex).Cells(e.ColumnIndex).Value = FormatTimestamp(ms)
-                Else
-                    dgvLyrics.Rows(e.RowIndex).Cells(e.ColumnIndex).Value = FormatTimestamp(row.StartMs)
                 End If
+                ' Setting the value raises this event again, so it is written back only when the
+                ' normalised text differs.
+                Dim shown As String = FormatTimestamp(row.StartMs)
+                If CStr(dgvLyrics.Rows(e.RowIndex).Cells(e.ColumnIndex).Value) <> shown Then dgvLyrics.Rows(e.RowIndex).Cells(e.ColumnIndex).Value = shown
             Case "colLyricText"
                 row.Text = CStr(dgvLyrics.Rows(e.RowIndex).Cells(e.ColumnIndex).Value)
         End Select
@@ -1040,6 +1041,9 @@ Public Class LyricSyncForm
         ' Output is disposed before the reader it pulls from.
         If _waveOut IsNot Nothing Then _waveOut.Dispose()
         If _reader IsNot Nothing Then _reader.Dispose()
+        ' Cleared so that grid events raised while the form is disposed do not seek the closed
+        ' reader.
+        _reader = Nothing
     End Sub
 
     Private Async Sub btnAutoSync_Click(sender As Object, e As EventArgs) Handles btnAutoSync.Click

@@ -171,6 +171,13 @@ Public Class AppFixture
         If handle Is Nothing Then UI(pick) Else WithDialog(pick, handle)
     End Sub
 
+    ''' <summary>Types a path into the file dialog's name box and confirms.</summary>
+    Public Shared Sub ChooseFile(d As Form, file As String)
+        Dim name = AppFixture.Find(Of ComboBox)(d, Function(c) c.DropDownStyle = ComboBoxStyle.DropDown AndAlso c.GetType() Is GetType(ComboBox))
+        name.Text = file
+        AppFixture.Find(Of Button)(d, Function(b) b.Text.Contains("Save") OrElse b.Text.Contains("Open")).PerformClick()
+    End Sub
+
     ''' <summary>Writes a stereo 44.1 kHz sine wave file of the given length (silence where hz = 0).</summary>
     Public Function MakeWave(name As String, seconds As Double, Optional hz As Double = 440) As String
         Dim file = Path.Combine(Dir, name & ".wav")

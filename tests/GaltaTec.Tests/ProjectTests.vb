@@ -20,26 +20,19 @@ Public Class ProjectTests
                        End Sub, handle)
     End Sub
 
-    ''' <summary>Types a path into the file dialog's name box and confirms.</summary>
-    Private Shared Sub ChooseFile(d As Form, file As String)
-        Dim name = AppFixture.Find(Of ComboBox)(d, Function(c) c.DropDownStyle = ComboBoxStyle.DropDown AndAlso c.GetType() Is GetType(ComboBox))
-        name.Text = file
-        AppFixture.Find(Of Button)(d, Function(b) b.Text.Contains("Save") OrElse b.Text.Contains("Open")).PerformClick()
-    End Sub
-
     <Fact>
     Public Sub SaveProjectAsAndLoadProjectSwitchBetweenProjects()
         Dim first = Path.Combine(App.Dir, "第一工程.xml"), second = Path.Combine(App.Dir, "第二工程.xml")
         Dim original = GaltaTec.BankManager.GetDataFilePath()
         Try
             App.NewBankWith("工程一", App.MakeWave("p1", 1))
-            ProjectMenu(Function(f) f.工程另存为ToolStripMenuItem, Sub(d) ChooseFile(d, first))
+            ProjectMenu(Function(f) f.工程另存为ToolStripMenuItem, Sub(d) AppFixture.ChooseFile(d, first))
             Assert.True(File.Exists(first))
             Assert.Equal("工程另存：第一工程.xml", App.UI(Function() F.Label5.Text))
-            ProjectMenu(Function(f) f.工程另存为ToolStripMenuItem, Sub(d) ChooseFile(d, second))
+            ProjectMenu(Function(f) f.工程另存为ToolStripMenuItem, Sub(d) AppFixture.ChooseFile(d, second))
             App.NewBankWith("只在工程二", App.MakeWave("p2", 1))
 
-            ProjectMenu(Function(f) f.载入工程ToolStripMenuItem, Sub(d) ChooseFile(d, first))
+            ProjectMenu(Function(f) f.载入工程ToolStripMenuItem, Sub(d) AppFixture.ChooseFile(d, first))
             Assert.Equal("工程已载入：第一工程.xml", App.UI(Function() F.Label5.Text))
             Dim names = App.Field(Of List(Of List(Of GaltaTec.SoundBank)))("_pages").SelectMany(Function(p) p).Select(Function(b) b.Name).ToList()
             Assert.Contains("工程一", names)
@@ -47,7 +40,7 @@ Public Class ProjectTests
             ' The UI state comes back too: the bank that was current when the project was saved.
             Assert.Equal("工程一", App.Field(Of GaltaTec.SoundBank)("_currentBank").Name)
 
-            ProjectMenu(Function(f) f.载入工程ToolStripMenuItem, Sub(d) ChooseFile(d, second))
+            ProjectMenu(Function(f) f.载入工程ToolStripMenuItem, Sub(d) AppFixture.ChooseFile(d, second))
             Assert.Equal("只在工程二", App.Field(Of GaltaTec.SoundBank)("_currentBank").Name)
         Finally
             App.UI(Sub()

@@ -26,6 +26,8 @@ Public Class AppFixture
         IO.Directory.CreateDirectory(Dir)
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Dir, "registry"))
         File.Delete(Path.Combine(Application.StartupPath, "默认工程.xml"))
+        ' Started from its own folder, where the Windows shell stand-ins (explorer.exe, notepad.exe) are.
+        Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
         Dim server As New GaltaTec.PayServer(18765)
         Dim uiThread As New Thread(Sub() GaltaTec.My.MyProject.Application.Run(New String() {})) With {.IsBackground = True}
         uiThread.SetApartmentState(ApartmentState.STA)

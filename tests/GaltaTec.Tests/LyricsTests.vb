@@ -103,3 +103,28 @@ Public Class LyricsTests
         End Try
     End Sub
 End Class
+
+<Collection("app")>
+Public Class ShellTests
+    Private ReadOnly App As AppFixture
+
+    Public Sub New(app As AppFixture)
+        Me.App = app
+    End Sub
+
+    <Fact>
+    Public Sub ShowInFolderOpenLyricsAndProjectFolderStartTheShell()
+        Dim bank = App.NewBankWith("外壳", App.MakeWave("shell", 1))
+        Dim item = bank.Items(0)
+        Dim lrc = Path.Combine(App.Dir, "shell.lrc")
+        File.WriteAllText(lrc, "[00:00.10]一句")
+        App.SoundMenu(item, Function(f) f.miSoundAddLyrics, Sub(d) AppFixture.ChooseFile(d, lrc))
+        For Each pick As Func(Of GaltaTec.Form1, ToolStripMenuItem) In {
+                Function(f As GaltaTec.Form1) f.miSoundShowInExplorer, Function(f As GaltaTec.Form1) f.miSoundOpenLyrics, Function(f As GaltaTec.Form1) f.miSoundOpenLyricsFolder}
+            App.UI(Sub() App.Form.Label5.Text = "-")
+            App.SoundMenu(item, pick)
+            Assert.Equal("-", App.UI(Function() App.Form.Label5.Text))
+        Next
+        App.UI(Sub() App.Form.打开工程目录ToolStripMenuItem.PerformClick())
+    End Sub
+End Class

@@ -11,7 +11,7 @@ End Class
 
 ''' <summary>
 ''' Starts the program as its start does (the My application makes Form1 the main form) on a UI
-''' thread of its own, with the registry in a fresh folder and the donation-server stand-in on
+''' thread of its own, with its project file in a fresh folder and the donation-server stand-in on
 ''' 127.0.0.1 (tests' App.config), and passes the donation dialog as a user does: waits out its
 ''' countdown and presses "继续使用".
 ''' </summary>
@@ -24,8 +24,7 @@ Public Class AppFixture
 
     Public Sub New()
         IO.Directory.CreateDirectory(Dir)
-        Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(Dir, "registry"))
-        File.Delete(Path.Combine(Application.StartupPath, "默认工程.xml"))
+        GaltaTec.BankManager.SetDataFilePath(Path.Combine(Dir, "默认工程.xml"))
         ' Started from its own folder, where the Windows shell stand-ins (explorer.exe, notepad.exe) are.
         Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
         Dim server As New GaltaTec.PayServer(18765)

@@ -24,6 +24,7 @@ Public Class ProjectTests
     Public Sub SaveProjectAsAndLoadProjectSwitchBetweenProjects()
         Dim first = Path.Combine(App.Dir, "第一工程.xml"), second = Path.Combine(App.Dir, "第二工程.xml")
         Dim original = GaltaTec.BankManager.GetDataFilePath()
+        Dim lastProject = CStr(App.Ask("GetLastProjectPath"))
         Try
             App.NewBankWith("工程一", App.MakeWave("p1", 1))
             ProjectMenu(Function(f) f.工程另存为ToolStripMenuItem, Sub(d) AppFixture.ChooseFile(d, first))
@@ -45,7 +46,7 @@ Public Class ProjectTests
         Finally
             App.UI(Sub()
                        GaltaTec.BankManager.SetDataFilePath(original)
-                       App.Ask("SetLastProjectPath", original)
+                       App.Ask("SetLastProjectPath", lastProject)
                    End Sub)
         End Try
     End Sub

@@ -913,9 +913,11 @@ Partial Public Class Form1
         End Using
     End Sub
 
+    ''' <summary>Applies the item's speed and pitch to its playing player.</summary>
     Private Sub UpdateItemSpeed(item As SoundItem)
         For Each pi In _activePlayers
             If pi.Item Is item AndAlso pi.PitchShifter IsNot Nothing Then
+                pi.PitchShifter.PitchScale = Math.Pow(2, item.PitchSemitones / 12.0)
                 pi.PitchShifter.TempoScale = item.SpeedRatio
                 pi.PitchShifter.IsBypassed = (item.PitchSemitones = 0 AndAlso item.SpeedRatio = 1.0)
             End If
@@ -924,13 +926,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub UpdateItemPitch(item As SoundItem)
-        For Each pi In _activePlayers
-            If pi.Item Is item AndAlso pi.PitchShifter IsNot Nothing Then
-                pi.PitchShifter.PitchScale = Math.Pow(2, item.PitchSemitones / 12.0)
-                pi.PitchShifter.IsBypassed = (item.PitchSemitones = 0 AndAlso item.SpeedRatio = 1.0)
-            End If
-        Next
-        FindButtonForItem(item)?.Invalidate()
+        UpdateItemSpeed(item)
     End Sub
 
     Private Sub DeviceSettingsForm_AudioOutputDeviceChanged(sender As Object, e As EventArgs)

@@ -15,6 +15,8 @@ Public Class StartTests
         ' The machine code comes from the WMI stand-in's disk serial, and no start registers it.
         Dim code = App.Field(Of String)("hdsnzcm")
         Assert.Matches("^[0-9a-f]{6}$", code)
+        Assert.NotEmpty(GaltaTec.pay.GetDiskSerial0())
+        Assert.Equal(GaltaTec.pay.ComputeRegCode(), code)
         Using rk = Registry.CurrentUser.OpenSubKey("SoftWare\ledsys")
             Assert.Null(rk?.GetValue("HDSN_Player"))
         End Using

@@ -50,6 +50,34 @@ Public Class GridTests
     End Sub
 
     <Fact>
+    Public Sub SortModeBoxSelectsSeveralButtonsAndDragsThemTogether()
+        Dim bank = App.NewBankWith("多选", App.MakeWave("m1", 0.2), App.MakeWave("m2", 0.2), App.MakeWave("m3", 0.2))
+        Dim a = bank.Items(0), b = bank.Items(1)
+        App.UI(Sub() F.Button10.PerformClick())
+        Try
+            ' A box from the canvas corner over the first two cells selects their items.
+            App.UI(Sub()
+                       Mouse(F.ButtonCanvas, "OnMouseDown", 2, 2)
+                       Mouse(F.ButtonCanvas, "OnMouseMove", 300, 60)
+                       Mouse(F.ButtonCanvas, "OnMouseUp", 300, 60)
+                   End Sub)
+            Dim selected = App.Field(Of HashSet(Of GaltaTec.SoundItem))("_selectedSoundItems")
+            Assert.True(App.UI(Function() selected.SetEquals({a, b})))
+            Dim btn = App.ButtonOf(a)
+            App.UI(Sub()
+                       Cursor.Position = btn.PointToScreen(New Point(10, 10))
+                       Mouse(btn, "OnMouseDown", 10, 10)
+                       Cursor.Position = btn.PointToScreen(New Point(10, 10 + 2 * 94))
+                       Mouse(btn, "OnMouseMove", 10, 10 + 2 * 94)
+                       Mouse(btn, "OnMouseUp", 10, 10 + 2 * 94)
+                   End Sub)
+            Assert.Equal({New Point(0, 2), New Point(1, 2), New Point(2, 0)}, bank.Items.Select(Function(i) New Point(i.GridX, i.GridY)).ToArray())
+        Finally
+            App.UI(Sub() F.Button10.PerformClick())
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ArrowKeysMoveTheSelectionAndEnterPlaysIt()
         Dim bank = App.NewBankWith("键盘", App.MakeWave("k1", 3), App.MakeWave("k2", 3), App.MakeWave("k3", 3))
         Assert.True(Key(Keys.Right))

@@ -138,7 +138,9 @@ Partial Public Class Form1
             If TrySyncRegistrationFromServer() Then
                 fSERIAL = hdsnzcm
             Else
-                ShowPayBlocking()
+                ' Posted, so the dialog blocks the window once it is shown: a form disabled before
+                ' it is first shown takes no mouse input again under Mono.
+                BeginInvoke(New Action(AddressOf ShowPayBlocking))
             End If
         End If
 

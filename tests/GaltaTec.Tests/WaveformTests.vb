@@ -56,6 +56,11 @@ Public Class WaveformTests
         Dim p = App.Players().Single()
         Assert.InRange(p.StartSec, 2.3, 2.7)
         Assert.InRange(p.EndSec, 7.3, 7.7)
-        App.StopAll()
+        ' Played again, the sound starts at the range start and stops at its end.
+        App.MouseClick(App.ButtonOf(item))
+        Dim played = Stopwatch.StartNew()
+        Assert.InRange(App.UI(Function() p.Reader.CurrentTime.TotalSeconds), 2.3, 2.9)
+        Assert.True(AppFixture.WaitFor(Function() App.Players().Count = 0, 9000))
+        Assert.InRange(played.Elapsed.TotalSeconds, 4.0, 6.5)
     End Sub
 End Class

@@ -55,17 +55,21 @@ Public Class LyricsTests
                 End Using
             Next
         End Using
-        Dim bank = App.NewBankWith("对时", song)
-        Dim item = bank.Items(0)
         Dim lrc = Lyrics("三段", "第一段" & vbLf & "第二段" & vbLf & "第三段")
-        App.SoundMenu(item, Function(f) f.miSoundAddLyrics, Sub(d) AppFixture.ChooseFile(d, lrc))
-        App.MouseClick(App.ButtonOf(item))
-        App.StopAll()
 
         Dim caller As IAsyncResult = Nothing
         Dim d0 = App.OpenDialog(Sub() F.Button8.PerformClick(), caller)
         Dim dlg = DirectCast(d0, GaltaTec.LyricSyncForm)
         Try
+            ' Audio and lyrics are imported through the tool's own buttons.
+            For Each pick In {Tuple.Create(dlg.btnImportAudio, song), Tuple.Create(dlg.btnImportLyrics, lrc)}
+                Dim before = Application.OpenForms.Cast(Of Form)().ToList()
+                Dim done = dlg.BeginInvoke(New Action(Sub() pick.Item1.PerformClick()))
+                Dim fd = AppFixture.WaitFor(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) Not before.Contains(x) AndAlso x.Visible))
+                AppFixture.OnUi(fd, Sub() AppFixture.ChooseFile(fd, pick.Item2))
+                dlg.EndInvoke(done)
+            Next
+            Assert.Equal("音频：三段.wav", AppFixture.OnUi(dlg, Function() dlg.lblAudioSource.Text))
             Assert.Equal(3, AppFixture.OnUi(dlg, Function() dlg.dgvLyrics.Rows.Count))
             AppFixture.OnUi(dlg, Sub() dlg.btnPlay.PerformClick())
             Thread.Sleep(700)

@@ -60,7 +60,7 @@ Public Class BankTests
     End Sub
 
     <Fact>
-    Public Sub DroppingAFolderOnTheListAddsItAsABank()
+    Public Sub FolderDroppedOnTheListOrImportedBecomesABank()
         Dim folder = Path.Combine(App.Dir, "现场合集")
         Directory.CreateDirectory(Path.Combine(folder, "sub"))
         File.Move(App.MakeWave("f1", 1), Path.Combine(folder, "f1.wav"))
@@ -72,5 +72,13 @@ Public Class BankTests
         Assert.Equal({"f1", "f2"}, bank.Items.Select(Function(i) i.Name).OrderBy(Function(n) n).ToArray())
         Assert.All(bank.Items, Sub(i) Assert.True(i.GridX >= 0 AndAlso App.ButtonOf(i) IsNot Nothing))
         Assert.Contains("现场合集", PageBanks().First(Function(s) s.Contains("现场合集")))
+
+        ' 添加文件夹 takes the folder of the name confirmed in its file dialog.
+        Dim second = Path.Combine(App.Dir, "第二文件夹")
+        Directory.CreateDirectory(second)
+        File.Move(App.MakeWave("f3", 1), Path.Combine(second, "f3.wav"))
+        App.WithDialog(Sub() F.添加文件夹ToolStripMenuItem.PerformClick(), Sub(d) AppFixture.ChooseFile(d, Path.Combine(second, "选择此文件夹")))
+        Assert.Equal("已导入合集：第二文件夹（1 个）", App.UI(Function() F.Label5.Text))
+        Assert.Equal("f3", App.Field(Of GaltaTec.SoundBank)("_currentBank").Items.Single().Name)
     End Sub
 End Class

@@ -614,11 +614,6 @@ Partial Public Class Form1
             Return True
         End If
 
-        If keyData = Keys.Enter AndAlso _kbSelectedBtn IsNot Nothing AndAlso _soundButtonMap.ContainsKey(_kbSelectedBtn) Then
-            PlaySelectedButton()
-            Return True
-        End If
-
         If keyData = Keys.Space Then
             If _kbSelectedBtn IsNot Nothing AndAlso _soundButtonMap.ContainsKey(_kbSelectedBtn) Then
                 PlaySelectedButton()

@@ -717,7 +717,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub ShowDeviceSettingsDialog()
-        Using dlg As New DeviceSettingsForm(_outputDeviceName, _midiInputDeviceName, _midiOutputDeviceName, _lyricsAutoPlayEnabled, _midiCenterNote, _mtcFps, _topMostEnabled, _spectrumEnabled, _waveformEnabled, _lyricsListEnabled)
+        Using dlg As New DeviceSettingsForm(_outputDeviceName, _midiInputDeviceName, _midiOutputDeviceName, _lyricsAutoPlayEnabled, _midiCenterNote, _mtcFps, _topMostEnabled, _spectrumEnabled, _waveformEnabled, _lyricsListEnabled, _soundButtonScale)
             AddHandler dlg.AudioOutputDeviceChanged, AddressOf DeviceSettingsForm_AudioOutputDeviceChanged
             AddHandler dlg.MidiInputDeviceChanged, AddressOf DeviceSettingsForm_MidiInputDeviceChanged
             AddHandler dlg.MidiOutputDeviceChanged, AddressOf DeviceSettingsForm_MidiOutputDeviceChanged
@@ -728,6 +728,7 @@ Partial Public Class Form1
             AddHandler dlg.SpectrumEnabledChanged, AddressOf DeviceSettingsForm_SpectrumEnabledChanged
             AddHandler dlg.WaveformEnabledChanged, AddressOf DeviceSettingsForm_WaveformEnabledChanged
             AddHandler dlg.LyricsListEnabledChanged, AddressOf DeviceSettingsForm_LyricsListEnabledChanged
+            AddHandler dlg.SoundButtonScaleChanged, AddressOf DeviceSettingsForm_SoundButtonScaleChanged
 
             dlg.ShowDialog(Me)
         End Using
@@ -985,6 +986,12 @@ Partial Public Class Form1
     Private Sub DeviceSettingsForm_LyricsListEnabledChanged(sender As Object, e As EventArgs)
         _lyricsListEnabled = DirectCast(sender, DeviceSettingsForm).LyricsListEnabled
         If Not _lyricsListEnabled Then TableLayoutPanel4.Visible = False
+        SaveCurrentUiState()
+    End Sub
+
+    Private Sub DeviceSettingsForm_SoundButtonScaleChanged(sender As Object, e As EventArgs)
+        _soundButtonScale = DirectCast(sender, DeviceSettingsForm).SoundButtonScaleValue
+        ApplySoundButtonScale()
         SaveCurrentUiState()
     End Sub
 

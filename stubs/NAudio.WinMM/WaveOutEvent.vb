@@ -93,7 +93,8 @@ Namespace NAudio.Wave
         End Sub
 
         ' Reads DesiredLatency/NumberOfBuffers worth of audio at a time and keeps at most
-        ' DesiredLatency of it ahead of the wall clock, as a device's queued buffers would.
+        ' DesiredLatency of it ahead of the wall clock, as a device's queued buffers would. It waits
+        ' on the gate, so Stop, Pause and Play wake it at once and a stop is reported right away.
         Private Sub PlaybackThread()
             Dim ex As Exception = Nothing
             Try
@@ -110,18 +111,23 @@ Namespace NAudio.Wave
                             Monitor.Wait(_gate)
                         End While
                         If _thread IsNot Thread.CurrentThread Then Exit Do
+                        clock.Start()
+                        Dim ahead = playedMs - clock.Elapsed.TotalMilliseconds
+                        If ahead > DesiredLatency Then
+                            Monitor.Wait(_gate, CInt(Math.Min(ahead - DesiredLatency, chunkMs)) + 1)
+                            Continue Do
+                        End If
                     End SyncLock
-                    clock.Start()
-                    Dim ahead = playedMs - clock.Elapsed.TotalMilliseconds
-                    If ahead > DesiredLatency Then
-                        Thread.Sleep(CInt(Math.Min(ahead - DesiredLatency, chunkMs)) + 1)
-                        Continue Do
-                    End If
                     Dim read = _provider.Read(buffer, 0, chunk)
                     If read <= 0 Then
                         ' Let the queued audio "play out" before reporting the end.
-                        Dim rest = playedMs - clock.Elapsed.TotalMilliseconds
-                        If rest > 0 Then Thread.Sleep(CInt(rest))
+                        SyncLock _gate
+                            Dim rest = playedMs - clock.Elapsed.TotalMilliseconds
+                            While rest > 0 AndAlso _thread Is Thread.CurrentThread
+                                Monitor.Wait(_gate, CInt(rest) + 1)
+                                rest = playedMs - clock.Elapsed.TotalMilliseconds
+                            End While
+                        End SyncLock
                         Exit Do
                     End If
                     playedMs += read * 1000.0 / fmt.AverageBytesPerSecond

@@ -78,7 +78,7 @@ Public Class GridTests
     End Sub
 
     <Fact>
-    Public Sub ArrowKeysMoveTheSelectionAndEnterPlaysIt()
+    Public Sub ArrowKeysMoveTheSelectionAndSpacePlaysIt()
         Dim bank = App.NewBankWith("键盘", App.MakeWave("k1", 3), App.MakeWave("k2", 3), App.MakeWave("k3", 3))
         Assert.True(Key(Keys.Right))
         Assert.Same(App.ButtonOf(bank.Items(0)), App.Field(Of Button)("_kbSelectedBtn"))
@@ -86,7 +86,7 @@ Public Class GridTests
         Key(Keys.Right)
         Key(Keys.Left)
         Assert.Same(App.ButtonOf(bank.Items(1)), App.Field(Of Button)("_kbSelectedBtn"))
-        Assert.True(Key(Keys.Enter))
+        Assert.True(Key(Keys.Space))
         Assert.Same(bank.Items(1), App.Players().Single().Item)
         App.StopAll()
     End Sub

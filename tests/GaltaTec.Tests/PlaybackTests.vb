@@ -89,6 +89,25 @@ Public Class PlaybackTests
     End Sub
 
     <Fact>
+    Public Sub LoopAllMovesOnAtTheRangeEndEveryTime()
+        Dim bank = App.NewBankWith("范围循环", App.MakeWave("e1", 1), App.MakeWave("e2", 1, 660))
+        Dim a = bank.Items(0), b = bank.Items(1)
+        a.EndFrac = 0.5
+        b.EndFrac = 0.5
+        App.UI(Sub() F.Button6.PerformClick())
+        Try
+            App.MouseClick(App.ButtonOf(a))
+            For i = 1 To 5
+                Assert.Same(b, AppFixture.WaitFor(Function() If(Playing() Is b, b, Nothing), 3000))
+                Assert.Same(a, AppFixture.WaitFor(Function() If(Playing() Is a, a, Nothing), 3000))
+            Next
+        Finally
+            App.UI(Sub() F.Button6.PerformClick())
+            App.StopAll()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub VolumeSpeedPitchAndEqReachThePlayingSound()
         Dim bank = App.NewBankWith("效果", App.MakeWave("fx", 8))
         Dim item = bank.Items(0)

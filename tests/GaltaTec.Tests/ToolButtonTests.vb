@@ -12,6 +12,8 @@ Public Class ToolButtonTests
 
     <Fact>
     Public Sub GlobalSettingsButtonAppliesAndSavesEachSetting()
+        Dim bank = App.NewBankWith("尺寸", App.MakeWave("s1", 1))
+        Dim reopenedScale = 0
         Try
             App.WithDialog(Sub() F.Button9.PerformClick(),
                            Sub(d)
@@ -20,6 +22,7 @@ Public Class ToolButtonTests
                                dlg.CheckBox2.Checked = False
                                dlg.cmbMidiCenter.SelectedIndex = 2
                                dlg.cmbMidiOutput.SelectedIndex = 0
+                               dlg.TrackBar1.Value = 3
                                dlg.Close()
                            End Sub)
             Assert.True(App.UI(Function() F.TopMost))
@@ -28,10 +31,14 @@ Public Class ToolButtonTests
             Assert.Null(App.Field(Of Object)("_midiOut"))
             Dim xml = File.ReadAllText(GaltaTec.BankManager.GetDataFilePath())
             Assert.Contains("<MidiCenterNote>72</MidiCenterNote>", xml)
+            Assert.Equal(New Size(195, 108), App.UI(Function() App.ButtonOf(bank.Items(0)).Size))
+            Assert.Contains("<SoundButtonScale>3</SoundButtonScale>", xml)
         Finally
             App.WithDialog(Sub() F.Button9.PerformClick(),
                            Sub(d)
                                Dim dlg = DirectCast(d, GaltaTec.DeviceSettingsForm)
+                               reopenedScale = dlg.TrackBar1.Value
+                               dlg.TrackBar1.Value = 1
                                dlg.CheckBox1.Checked = False
                                dlg.CheckBox2.Checked = True
                                dlg.cmbMidiCenter.SelectedIndex = 1
@@ -40,6 +47,7 @@ Public Class ToolButtonTests
                            End Sub)
         End Try
         Assert.NotNull(App.Field(Of Object)("_midiOut"))
+        Assert.Equal(3, reopenedScale)
     End Sub
 
     <Fact>

@@ -229,7 +229,7 @@ Public Class EqSlider
     Protected Overrides Sub OnMouseLeave(e As EventArgs)
         MyBase.OnMouseLeave(e)
         _hover    = False
-        _dragging = False
+        If Not Me.Capture Then _dragging = False
         Me.Invalidate()
     End Sub
 

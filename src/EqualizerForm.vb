@@ -116,11 +116,16 @@ Public Class EqualizerForm
     End Function
 
     Private Sub ApplyGainsToSliders()
-        For i As Integer = 0 To _sliders.Length - 1
-            ' 映射 [-12, +12] dB -> [0, 240] (10px/dB)
-            _sliders(i).Value = CInt((_gains(i) + 12.0F) * 10.0F)
-            _valueLabels(i).Text = FormatDb(_gains(i))
-        Next
+        _linking = True
+        Try
+            For i As Integer = 0 To _sliders.Length - 1
+                ' 映射 [-12, +12] dB -> [0, 240] (10px/dB)
+                _sliders(i).Value = CInt((_gains(i) + 12.0F) * 10.0F)
+                _valueLabels(i).Text = FormatDb(_gains(i))
+            Next
+        Finally
+            _linking = False
+        End Try
     End Sub
 
     ' 单一的增益变更处理函数.

@@ -216,7 +216,14 @@ Partial Public Class Form1
             SafeSetLabel6("服务器已断开")
         End If
         If Not _mqttManualDisconnect Then
-            StartMqttReconnectTimer()
+            If Me.InvokeRequired Then
+                Try
+                    Me.BeginInvoke(New Action(AddressOf StartMqttReconnectTimer))
+                Catch
+                End Try
+            Else
+                StartMqttReconnectTimer()
+            End If
         End If
     End Sub
 

@@ -174,9 +174,12 @@ Partial Public Class Form1
 
             PlayItem(it, btn)
 
-            ' The next run is the scheduled time plus one day, not Now plus one day, so the daily
-            ' time does not drift by the tick delay.
+            ' The next run is the scheduled time plus whole days until it is ahead of Now, not Now
+            ' plus one day, so the daily time does not drift by the tick delay.
             Dim nextT = ScheduleMap(it).AddDays(1)
+            Do While nextT <= Now
+                nextT = nextT.AddDays(1)
+            Loop
             ScheduleMap(it) = nextT
             it.ScheduleTimeText = nextT.ToString("yyyy-MM-dd HH:mm:ss")
             PersistScheduleChange()

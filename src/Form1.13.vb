@@ -52,6 +52,7 @@ Partial Public Class Form1
         Else
             curItem.LyricsFile = lyricsPath
             curItem.HasLyricsFileError = False
+            curItem.CachedLyricsExists = True
             BankManager.SavePages(_pages)
             Dim targetBtn = FindButtonForItem(curItem)
             If targetBtn IsNot Nothing Then targetBtn.Invalidate()
@@ -152,6 +153,7 @@ Partial Public Class Form1
                 ' The chain is already built at this point, so it has to be closed to release the
                 ' reader.
                 pi.CloseAll()
+                HighlightButton(btn, False)
                 Exit Sub
             End If
             pi.WaveOut = New WaveOutEvent() With {
@@ -178,6 +180,7 @@ Partial Public Class Form1
         Catch ex As Exception
             Label5.Text = "无法播放：" & ex.Message
             If pi IsNot Nothing Then pi.CloseAll()
+            HighlightButton(btn, False)
             Exit Sub
         End Try
 

@@ -42,11 +42,11 @@ Partial Public Class Form1
                 ListBox1.Items.Clear()
                 If _onlinePages.Count > 0 Then
                     ComboBox2.SelectedIndex = 0
+                    Label5.Text = "在线音乐登录成功"
                 Else
                     Label5.Text = "登录成功，但没有在线页面"
                 End If
 
-                Label5.Text = "在线音乐登录成功"
                 ' Any existing MQTT connection is dropped and the retry counter reset before
                 ' reconnecting for the new session.
                 DisconnectMqtt()

@@ -179,6 +179,10 @@ Partial Public Class Form1
                     targetSound.FilePath = ff
                     targetSound.Duration = GetAudioDuration(ff)
                     targetSound.HasAudioFileError = False
+                    If String.IsNullOrWhiteSpace(targetSound.RemoteKey) Then
+                        targetSound.RemotePageName = SelectedOnlinePageName()
+                        targetSound.RemoteCollectionName = SelectedOnlineCollectionName()
+                    End If
                 Else
                     targetSound = New SoundItem(soundName, ff, GetAudioDuration(ff), "")
                     targetSound.RemoteKey = remoteTrackKey
@@ -201,7 +205,7 @@ Partial Public Class Form1
             Next
 
             For Each uploadedEntry In uploadedEntries
-                Dim targetSound As SoundItem = _currentBank.Items.FirstOrDefault(Function(x) x.RemoteKey = uploadedEntry.Key OrElse x.Name = uploadedEntry.Key)
+                Dim targetSound As SoundItem = _currentBank.Items.FirstOrDefault(Function(x) x Is uploadedEntry.Value OrElse x.RemoteKey = uploadedEntry.Key OrElse x.Name = uploadedEntry.Key)
                 If targetSound IsNot Nothing Then
                     targetSound.RemoteKey = uploadedEntry.Key
                     targetSound.RemotePageName = uploadedEntry.Value.RemotePageName

@@ -564,6 +564,7 @@ Partial Public Class Form1
                 _midiInputConfigured = midiInConfigured
                 _midiOutputDeviceName = midiOut
                 _midiOutputConfigured = midiOutConfigured
+                _lyricsAutoPlayEnabled = legacyAutoPlay
                 _midiCenterNote = midiCenter
                 _mtcFps = mtcFps
                 _soundButtonScale = Math.Max(1, Math.Min(5, sc))

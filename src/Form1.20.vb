@@ -48,7 +48,7 @@ Partial Public Class Form1
                     ' 逐个上传
                     For Each filePath In ofd.FileNames
                         ' The key is the bare file name. Same-named files from different folders
-                        ' share a key, and the case-insensitive lookup below picks the first.
+                        ' share a key.
                         Dim key = Path.GetFileName(filePath)      ' 关键：服务器音频文件名（带扩展名）
                         Dim name = Path.GetFileNameWithoutExtension(filePath)
 
@@ -82,9 +82,7 @@ Partial Public Class Form1
                     ' 3）后端全部完成后，一次性刷新所有新音频的元数据
                     ' ================
                     For Each kvp In newOnlineItems
-                        Dim meta = _currentBank.Items.
-                        FirstOrDefault(Function(i) i IsNot Nothing AndAlso
-                                       String.Equals(i.RemoteKey, kvp.Key, StringComparison.OrdinalIgnoreCase))
+                        Dim meta = kvp.Value
 
                         If meta IsNot Nothing Then
                             ' 把返回的 PageName/Collection 再写一遍

@@ -85,16 +85,18 @@ Partial Public Class Form1
                         OrderBy(Function(it) it.GridY).
                         ThenBy(Function(it) it.GridX).FirstOrDefault()
                 End If
-            ' Up and Down rank only by row distance; within the nearest row the first button in
-            ' map order is taken, not the nearest column.
+            ' Up and Down rank first by row distance; within the nearest row the button in the
+            ' nearest column is taken.
             Case Keys.Up
                 best = btns.Select(Function(b) _soundButtonMap(b)).
                     Where(Function(it) it.GridY < curY).
-                    OrderByDescending(Function(it) it.GridY).FirstOrDefault()
+                    OrderByDescending(Function(it) it.GridY).
+                    ThenBy(Function(it) Math.Abs(it.GridX - curX)).FirstOrDefault()
             Case Keys.Down
                 best = btns.Select(Function(b) _soundButtonMap(b)).
                     Where(Function(it) it.GridY > curY).
-                    OrderBy(Function(it) it.GridY).FirstOrDefault()
+                    OrderBy(Function(it) it.GridY).
+                    ThenBy(Function(it) Math.Abs(it.GridX - curX)).FirstOrDefault()
         End Select
 
         ' With no neighbour in that direction the selection stays; only when nothing was selected

@@ -389,7 +389,14 @@ Partial Public Class Form1
 
         ' Layout is suspended while all the buttons are added at once.
         _canvas.SuspendLayout()
+        Dim oldButtons As New List(Of Button)(_soundButtonMap.Keys)
         _canvas.Controls.Clear()
+        For Each oldBtn In oldButtons
+            If oldBtn Is Nothing OrElse oldBtn.IsDisposed Then Continue For
+            Dim oldFont = oldBtn.Font
+            oldBtn.Dispose()
+            oldFont.Dispose()
+        Next
         _soundButtonMap.Clear()
 
         If _currentBank Is Nothing Then

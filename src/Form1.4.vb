@@ -469,7 +469,9 @@ Partial Public Class Form1
             Dim btn As Button = kvp.Key
             If btn IsNot Nothing AndAlso Not btn.IsDisposed Then
                 btn.Size = New Size(CurBtnW, CurBtnH)
+                Dim oldFont As Font = btn.Font
                 btn.Font = New Font("微软雅黑", CurBtnFontSize, FontStyle.Bold)
+                oldFont.Dispose()
             End If
         Next
         SyncButtonLocationsToGrid()
@@ -571,6 +573,12 @@ Partial Public Class Form1
         _kbSelectedBtn = Nothing
         _canvas.SuspendLayout()
         _canvas.Controls.Clear()
+        For Each oldBtn In _soundButtonMap.Keys
+            If oldBtn Is Nothing OrElse oldBtn.IsDisposed Then Continue For
+            Dim oldBtnFont As Font = oldBtn.Font
+            oldBtn.Dispose()
+            oldBtnFont.Dispose()
+        Next
         _soundButtonMap.Clear()
         If _currentBank Is Nothing Then
             _canvas.ResumeLayout(False)

@@ -198,6 +198,7 @@ Partial Public Class Form1
             End If
         End Using
         g.Clip = savedClip
+        savedClip.Dispose()
 
         ' ── Draw error indicator if audio file is missing (red X over name) ──
         If item IsNot Nothing Then
@@ -524,9 +525,10 @@ Partial Public Class Form1
 
         Dim targetItem = _soundButtonMap(targetButton)
         targetItem.LyricsFile = lyricsPath
-        ' The error flag is cleared here directly; the next RefreshItemFileExists call rewrites it
-        ' from its own cache.
+        ' The error flag and the cached existence result are both cleared here, so the next
+        ' RefreshItemFileExists call does not bring the error back from its cache.
         targetItem.HasLyricsFileError = False
+        targetItem.CachedLyricsExists = True
         BankManager.SavePages(_pages)
 
         ' The button is looked up again through the item, and only that button is repainted.

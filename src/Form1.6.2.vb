@@ -46,6 +46,11 @@ Partial Public Class Form1
         End Try
     End Sub
 
+    ' MTC rate codes: 0 = 24 fps, 1 = 25 fps, 2 = 29.97 fps drop-frame, 3 = 30 fps.
+    Private Function MtcRateCode() As Integer
+        Return Array.IndexOf({24, 25, 29, 30}, _mtcFps)
+    End Function
+
     ''' <summary>
     ''' Example at 30 fps, 3725.5 s: 111765 frames, so frames 15, seconds 5, minutes 2, hours 1.
     ''' Hours wrap at 24, and every field stays below 128 as SysEx data requires.
@@ -59,7 +64,7 @@ Partial Public Class Form1
         Dim hours As Integer = CInt((totalSeconds \ 3600) Mod 24)
 
         ' Full-frame rate/hour byte: bits 6-5 = rate code, bits 4-0 = hours (0-23)
-        Dim rateHourByte As Integer = &H20 Or (hours And &H1F)
+        Dim rateHourByte As Integer = (MtcRateCode() << 5) Or (hours And &H1F)
 
         ' Universal real-time SysEx sent to all devices (7F), full-frame sub-IDs 01 01, hr mn sc
         ' fr.
@@ -93,7 +98,7 @@ Partial Public Class Form1
             Case 5 : value = (minutes >> 4) And &H3
             Case 6 : value = hours And &HF
             ' Piece 7 carries hour bit 4 in bit 0 and the rate code in bits 2-1.
-            Case Else : value = ((hours >> 4) And &H1) Or &H2
+            Case Else : value = ((hours >> 4) And &H1) Or (MtcRateCode() << 1)
         End Select
 
         ' Shift binds tighter than Or, so the data byte (piece << 4 | nibble) lands in bits 8-15
@@ -356,6 +361,9 @@ Partial Public Class Form1
                 Else
                     ' Paused: resume
                     Try
+                        If existingPlayer.IsStopped Then
+                            RecreatePlayerOutput(existingPlayer, 0)
+                        End If
                         existingPlayer.WaveOut.Play()
                         existingPlayer.IsPaused = False
                         existingPlayer.IsStopped = False
@@ -510,6 +518,7 @@ Partial Public Class Form1
             ' partial last bin
             If frameInBin > 0 AndAlso totalPeaks < peakCount Then
                 batch.Add(channelMax)
+                totalPeaks += 1
             End If
             If batch.Count > 0 Then
                 progress(totalPeaks - batch.Count, batch.ToArray(), False)

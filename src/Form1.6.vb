@@ -173,6 +173,10 @@ Partial Public Class Form1
         Catch
         End Try
     End Sub
+    ' MTC rate codes: 0 = 24 fps, 1 = 25 fps, 2 = 29.97 fps drop-frame, 3 = 30 fps.
+    Private Function MtcRateCode() As Integer
+        Return Array.IndexOf({24, 25, 29, 30}, _mtcFps)
+    End Function
     Private Sub SendMtcFullFrame(positionSeconds As Double)
         ' This is the same breakdown as FormatMtcTimecode, so keep the two in step.
         Dim totalFrames As Long = CLng(Math.Floor(Math.Max(0.0, positionSeconds) * _mtcFps))
@@ -183,7 +187,7 @@ Partial Public Class Form1
         Dim hours As Integer = CInt((totalSeconds \ 3600) Mod 24)
         ' The hour byte holds hours in its low five bits (0 to 23 after the Mod 24 above) and the
         ' rate code above them.
-        Dim hourRate As Integer = CInt(&H20 Or (hours And &H1F))
+        Dim hourRate As Integer = CInt((MtcRateCode() << 5) Or (hours And &H1F))
         ' Full-frame SysEx layout is F0 7F 7F 01 01 hh mm ss ff F7, addressed to all devices
         ' (device ID 7F).
         _midiOut.SendBuffer(New Byte() {
@@ -210,9 +214,9 @@ Partial Public Class Form1
             Case 5 : dataValue = (minutes >> 4) And &H3
             Case 6 : dataValue = hours And &HF
             Case Else
-                ' The &H2 here is the frame-rate code that the full-frame message puts in the hour
-                ' byte as &H20. Both must change together.
-                dataValue = ((hours >> 4) And &H1) Or &H2
+                ' Bits 2-1 carry the same frame-rate code that the full-frame message puts in the
+                ' hour byte.
+                dataValue = ((hours >> 4) And &H1) Or (MtcRateCode() << 1)
         End Select
         ' Status F1 goes in the low byte and the data byte goes in the next one, with the piece in
         ' its high nibble and the value in its low nibble. Piece 2 with 15 seconds gives data &H2F
@@ -308,7 +312,7 @@ Partial Public Class Form1
                                                                     If dlg.IsDisposed OrElse Not dlg.IsHandleCreated Then Return
                                                                     dlg.BeginInvoke(New Action(Sub()
                                                                                                    Dim globalOffset As Integer = Math.Max(-60, Math.Min(60, _midiCenterNote - 60))
-                                                                                                   Dim localNote As Integer = note - globalOffset
+                                                                                                   Dim localNote As Integer = Math.Max(0, Math.Min(127, note - globalOffset))
 
                                                                                                    channelInput.Value = ch
                                                                                                    noteInput.Value = localNote
@@ -449,7 +453,8 @@ Partial Public Class Form1
             Else
                 ' ── Resume from pause ────────────────────────────────────────
                 Try
-                    ' Resume reuses the paused output.
+                    ' Resume reuses the paused output; a stopped player gets it recreated first.
+                    If player.IsStopped Then RecreatePlayerOutput(player, 0)
                     player.WaveOut.Play()
                     player.IsPaused = False
                     player.IsStopped = False
@@ -599,6 +604,7 @@ Partial Public Class Form1
             If _currentOutputDeviceId < 0 Then
                 Label5.Text = "声卡未启用，请在全局设置中选择设备。"
                 newPlayer.CloseAll()
+                HighlightButton(btn, False)
                 Return
             End If
 
@@ -622,6 +628,7 @@ Partial Public Class Form1
         Catch ex As Exception
             Label5.Text = "无法播放：" & ex.Message
             If newPlayer IsNot Nothing Then newPlayer.CloseAll()
+            HighlightButton(btn, False)
             Return
         End Try
 
@@ -775,6 +782,7 @@ Partial Public Class Form1
             ' peakCount.
             If currentPeakSampleCount > 0 AndAlso done < peakCount Then
                 pending.Add(currentPeak)
+                done += 1
             End If
             If pending.Count > 0 Then
                 progress(done - pending.Count, pending.ToArray(), False)

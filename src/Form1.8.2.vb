@@ -216,7 +216,7 @@ Partial Public Class Form1
                     movable.Remove(item)
                     changed = True
                 ElseIf targetItem IsNot Nothing AndAlso Not _dragSelectionItems.Contains(targetItem) Then
-                    Dim targetPosKey As String = pos.X & "," & pos.Y
+                    Dim targetPosKey As String = (pos.X - deltaX) & "," & (pos.Y - deltaY)
                     If remainingPositions.Contains(targetPosKey) Then
                         movable.Remove(item)
                         changed = True

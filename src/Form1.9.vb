@@ -375,7 +375,7 @@ Partial Public Class Form1
             changed = False
             Dim remainingSet = New HashSet(Of String)(movableItems.Select(Function(m)
                                                                               Dim pPos = _dragSelectionPositions(m)
-                                                                              Return pPos.X & "," & pPos.Y
+                                                                              Return (pPos.X + deltaX) & "," & (pPos.Y + deltaY)
                                                                           End Function))
             For Each item In movableItems.ToList()
                 Dim pPos = _dragSelectionPositions(item)

@@ -162,7 +162,14 @@ Public Class LyricSyncForm
             ' closed.
             StopPlayer(True)
             _audioFile = ofd.FileName
-            EnsurePlayer()
+            Try
+                EnsurePlayer()
+            Catch ex As Exception
+                _audioFile = ""
+                UpdateSourceLabel()
+                MessageBox.Show(Me, "无法打开音频：" & ex.Message, "歌词对时", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Return
+            End Try
             ResetSmoothPosition(0)
             UpdatePositionControls()
             LoadWaveformAsync()
@@ -273,10 +280,10 @@ Public Class LyricSyncForm
             whisperProcess.BeginOutputReadLine()
             ' Stdout is read asynchronously while stderr is drained here. Both pipes are emptied,
             ' so neither can fill and stall the child process.
-            whisperProcess.StandardError.ReadToEnd()
+            Dim stderrText As String = whisperProcess.StandardError.ReadToEnd()
             whisperProcess.WaitForExit()
             If whisperProcess.ExitCode <> 0 Then
-                Throw New InvalidOperationException("Whisper 执行失败：" & output.ToString())
+                Throw New InvalidOperationException("Whisper 执行失败：" & stderrText & output.ToString())
             End If
         End Using
 
@@ -377,13 +384,16 @@ Public Class LyricSyncForm
 
     Private Sub ConvertToWhisperWave(wavPath As String, progress As IProgress(Of Integer), cancellationToken As CancellationToken)
         Using reader As New NAudio.Wave.AudioFileReader(_audioFile)
-            ' Whisper input is 16 kHz mono float. The audio is resampled first, then the two
-            ' channels are averaged at half volume each.
+            ' Whisper input is 16 kHz mono float. The audio is resampled first, then stereo input
+            ' has its two channels averaged at half volume each.
             Dim provider As NAudio.Wave.ISampleProvider = New WdlResamplingSampleProvider(reader, 16000)
-            Dim mono = New NAudio.Wave.SampleProviders.StereoToMonoSampleProvider(provider) With {
-                .LeftVolume = 0.5F,
-                .RightVolume = 0.5F
-            }
+            Dim mono As NAudio.Wave.ISampleProvider = provider
+            If provider.WaveFormat.Channels = 2 Then
+                mono = New NAudio.Wave.SampleProviders.StereoToMonoSampleProvider(provider) With {
+                    .LeftVolume = 0.5F,
+                    .RightVolume = 0.5F
+                }
+            End If
             ' 16000 samples is one second of 16 kHz mono output per read.
             Dim buffer(15999) As Single
             Dim totalLength As Long = Math.Max(1L, reader.Length)
@@ -552,6 +562,7 @@ Public Class LyricSyncForm
             ' reached.
             If total < peakCount AndAlso sampleInPeak > 0 Then
                 chunk.Add(Math.Min(1.0F, peakMax))
+                total += 1
             End If
             If chunk.Count > 0 Then progress(total - chunk.Count, chunk.ToArray(), False)
             ' A call with no values and isFinished True marks the end of the run. It comes after
@@ -852,6 +863,7 @@ Public Class LyricSyncForm
     End Sub
     Private Sub btnSetCurrentTime_Click(sender As Object, e As EventArgs) Handles btnSetCurrentTime.Click
         If dgvLyrics.CurrentRow Is Nothing Then Return
+        If _reader Is Nothing AndAlso Not File.Exists(_audioFile) Then Return
         EnsurePlayer()
         Dim idx As Integer = dgvLyrics.CurrentRow.Index
         ' Stamps the raw reader position, not the smoothed value shown in the label.
@@ -862,6 +874,7 @@ Public Class LyricSyncForm
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
         ' The current row must not be the last one, because the stamp goes on the row after it.
         If dgvLyrics.CurrentRow Is Nothing OrElse dgvLyrics.CurrentRow.Index >= _rows.Count - 1 Then Return
+        If _reader Is Nothing AndAlso Not File.Exists(_audioFile) Then Return
         EnsurePlayer()
         Dim idx As Integer = dgvLyrics.CurrentRow.Index + 1
         _rows(idx).StartMs = CInt(_reader.CurrentTime.TotalMilliseconds)
@@ -984,15 +997,15 @@ Public Class LyricSyncForm
         Select Case dgvLyrics.Columns(e.ColumnIndex).Name
             Case "colTime"
                 Dim ms As Integer = 0
-                If TryParseTimestamp(CStr(dgvLyrics.Rows(e.RowIndex).Cells(e.ColumnIndex).Value), ms) Then
+                If TryParseTimestamp(Convert.ToString(dgvLyrics.Rows(e.RowIndex).Cells(e.ColumnIndex).Value), ms) Then
                     row.StartMs = ms
                 End If
                 ' Setting the value raises this event again, so it is written back only when the
                 ' normalised text differs.
                 Dim shown As String = FormatTimestamp(row.StartMs)
-                If CStr(dgvLyrics.Rows(e.RowIndex).Cells(e.ColumnIndex).Value) <> shown Then dgvLyrics.Rows(e.RowIndex).Cells(e.ColumnIndex).Value = shown
+                If Convert.ToString(dgvLyrics.Rows(e.RowIndex).Cells(e.ColumnIndex).Value) <> shown Then dgvLyrics.Rows(e.RowIndex).Cells(e.ColumnIndex).Value = shown
             Case "colLyricText"
-                row.Text = CStr(dgvLyrics.Rows(e.RowIndex).Cells(e.ColumnIndex).Value)
+                row.Text = Convert.ToString(dgvLyrics.Rows(e.RowIndex).Cells(e.ColumnIndex).Value)
         End Select
         SaveLyrics()
     End Sub

@@ -435,6 +435,12 @@ Public Class LyricsControl
         If disposing Then
             Try : _animTimer.Stop() : Catch : End Try
             Try : _animTimer.Dispose() : Catch : End Try
+            SyncLock _fontCache
+                For Each f In _fontCache.Values
+                    f.Dispose()
+                Next
+                _fontCache.Clear()
+            End SyncLock
         End If
         MyBase.Dispose(disposing)
     End Sub

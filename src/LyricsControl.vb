@@ -603,6 +603,14 @@ Public Class LyricsControl
         If disposing Then
             Try : _animTimer.Stop() : Catch : End Try
             Try : _animTimer.Dispose() : Catch : End Try
+            Try : _marqueeTimer.Stop() : Catch : End Try
+            Try : _marqueeTimer.Dispose() : Catch : End Try
+            SyncLock _fontCache
+                For Each f As Font In _fontCache.Values
+                    Try : f.Dispose() : Catch : End Try
+                Next
+                _fontCache.Clear()
+            End SyncLock
         End If
         MyBase.Dispose(disposing)
     End Sub

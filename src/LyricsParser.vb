@@ -77,8 +77,8 @@ Public Module LyricsParser
 
     ''' <summary>
     ''' Accepts mm:ss, mm:ss.f/ff/fff and mm:ss:f/ff/fff. The fraction is scaled to milliseconds, so
-    ''' "01:02.5" gives 62500 and "00:01.05" gives 1050. Minutes have no upper limit, and seconds
-    ''' must be 0..59.
+    ''' "01:02.5" gives 62500 and "00:01.05" gives 1050. Minutes are limited only by the Integer range
+    ''' of the result, and seconds must be 0..59.
     ''' </summary>
     Friend Function TryParseTime(token As String, ByRef ms As Integer) As Boolean
         ms = -1
@@ -116,7 +116,9 @@ Public Module LyricsParser
 
         If mm < 0 OrElse ss < 0 OrElse ss > 59 Then Return False
 
-        ms = (mm * 60 + ss) * 1000 + frac
+        Dim total As Long = (CLng(mm) * 60 + ss) * 1000 + frac
+        If total > Integer.MaxValue Then Return False
+        ms = CInt(total)
         Return True
 
     End Function

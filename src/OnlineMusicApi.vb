@@ -16,7 +16,7 @@ Public Class OnlineMusicApi
         _baseUrl = baseUrl.TrimEnd("/"c)
         ' The client is shared by every instance, so this timeout applies to all of them, and
         ' HttpClient accepts the change only before its first request has been sent.
-        Client.Timeout = TimeSpan.FromMinutes(10)
+        If Client.Timeout <> TimeSpan.FromMinutes(10) Then Client.Timeout = TimeSpan.FromMinutes(10)
     End Sub
 
     ''' <summary>
@@ -109,7 +109,7 @@ Public Class OnlineMusicApi
 
     Public Async Function UploadTrackWithRelativePathAsync(page As String, collection As String, filePath As String, relativePath As String, title As String,
                                                             progress As Action(Of Long, Long)) As Task(Of Dictionary(Of String, Object))
-        Dim result = Await UploadTrackInternalAsync(page, collection, filePath, Path.GetFileName(filePath), Path.GetFileNameWithoutExtension(filePath), progress)
+        Dim result = Await UploadTrackInternalAsync(page, collection, filePath, relativePath, title, progress)
         Return result
     End Function
 
@@ -410,6 +410,12 @@ Public Class OnlineMusicApi
                                 End If
                             End If
                         End While
+                        If progress IsNot Nothing AndAlso totalRead <> lastReported Then
+                            Try
+                                progress(totalRead, totalBytes)
+                            Catch
+                            End Try
+                        End If
                         Await fs.FlushAsync()
                     End Using
                 End Using

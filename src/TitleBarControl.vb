@@ -324,6 +324,9 @@ Public Class TitleBarControl
     Protected Overrides Sub OnDoubleClick(e As EventArgs)
         MyBase.OnDoubleClick(e)
 
+        ' A double-click on one of the buttons is handled by the button itself.
+        If HitTestButton(PointToClient(Control.MousePosition)) <> TitleBarButton.None Then Return
+
         Dim form = FindForm()
         If form Is Nothing Then Return
 

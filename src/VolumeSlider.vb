@@ -112,10 +112,10 @@ Public Class VolumeSlider
     End Function
 
     Private Function YToValue(ByVal y As Integer) As Integer
-        Dim padY As Integer = 12
+        Dim padY As Integer = 14
         Dim trackH As Integer = Me.Height - padY * 2
         If trackH <= 0 Then Return 0
-        ' For a height of 180, the track is 156 px, and y = 90 gives ratio 0.5 and value 50.
+        ' For a height of 180, the track is 152 px, and y = 90 gives ratio 0.5 and value 50.
         ' Points above or below the track clamp to 100 or 0.
         Dim ratio As Double = CDbl(y - padY) / trackH
         Dim clamped As Double = Math.Max(0, Math.Min(1, ratio))

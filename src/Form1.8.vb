@@ -402,6 +402,7 @@ Partial Public Class Form1
             ' extension through.
             If ofd.ShowDialog() <> DialogResult.OK Then Return
             item.LyricsFile = ofd.FileName
+            item.CachedLyricsExists = True
             If btn IsNot Nothing Then btn.Invalidate()
             BankManager.SavePages(_pages)
             ' 若该歌曲正在播放，立即加载唱词

@@ -253,6 +253,7 @@ Partial Public Class Form1
 
             ' 本地模式：保存唱词路径，正在播放时重新加载唱词
             item.LyricsFile = ofd.FileName
+            item.CachedLyricsExists = True
             If btn IsNot Nothing Then
                 btn.Invalidate()
             End If

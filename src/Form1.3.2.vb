@@ -250,6 +250,7 @@ Partial Public Class Form1
                 targetItem = visibleBtns.Select(Function(b) _soundButtonMap(b)).
                     Where(Function(it) it.GridY < curY).
                     OrderByDescending(Function(it) it.GridY).
+                    ThenBy(Function(it) Math.Abs(it.GridX - curX)).
                     FirstOrDefault()
 
             Case Keys.Down
@@ -257,6 +258,7 @@ Partial Public Class Form1
                 targetItem = visibleBtns.Select(Function(b) _soundButtonMap(b)).
                     Where(Function(it) it.GridY > curY).
                     OrderBy(Function(it) it.GridY).
+                    ThenBy(Function(it) Math.Abs(it.GridX - curX)).
                     FirstOrDefault()
         End Select
 

@@ -179,10 +179,10 @@ Public Class AppFixture
         AppFixture.Find(Of Button)(d, Function(b) b.Text.Contains("Save") OrElse b.Text.Contains("Open")).PerformClick()
     End Sub
 
-    ''' <summary>Writes a stereo 44.1 kHz sine wave file of the given length (silence where hz = 0).</summary>
-    Public Function MakeWave(name As String, seconds As Double, Optional hz As Double = 440) As String
+    ''' <summary>Writes a 44.1 kHz sine wave file of the given length (silence where hz = 0), stereo unless told.</summary>
+    Public Function MakeWave(name As String, seconds As Double, Optional hz As Double = 440, Optional channels As Integer = 2) As String
         Dim file = Path.Combine(Dir, name & ".wav")
-        Dim gen As New SignalGenerator(44100, 2) With {.Frequency = hz, .Gain = If(hz > 0, 0.5, 0)}
+        Dim gen As New SignalGenerator(44100, channels) With {.Frequency = hz, .Gain = If(hz > 0, 0.5, 0)}
         WaveFileWriter.CreateWaveFile16(file, gen.Take(TimeSpan.FromSeconds(seconds)))
         Return file
     End Function

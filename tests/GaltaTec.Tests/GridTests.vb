@@ -16,6 +16,17 @@ Public Class GridTests
         GetType(Control).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(c, {New MouseEventArgs(MouseButtons.Left, 1, x, y, 0)})
     End Sub
 
+    ''' <summary>Drags the button by a number of pixels with the left mouse button.</summary>
+    Private Sub DragBy(btn As Button, dx As Integer, dy As Integer)
+        App.UI(Sub()
+                   Cursor.Position = btn.PointToScreen(New Point(10, 10))
+                   Mouse(btn, "OnMouseDown", 10, 10)
+                   Cursor.Position = btn.PointToScreen(New Point(10 + dx, 10 + dy))
+                   Mouse(btn, "OnMouseMove", 10 + dx, 10 + dy)
+                   Mouse(btn, "OnMouseUp", 10 + dx, 10 + dy)
+               End Sub)
+    End Sub
+
     Private Function Key(k As Keys) As Boolean
         Dim msg As New Message()
         Return CBool(App.Ask("ProcessCmdKey", msg, k))
@@ -29,15 +40,12 @@ Public Class GridTests
         App.UI(Sub() F.Button10.PerformClick())
         Try
             Dim btn = App.ButtonOf(a)
-            App.UI(Sub()
-                       Cursor.Position = btn.PointToScreen(New Point(10, 10))
-                       Mouse(btn, "OnMouseDown", 10, 10)
-                       ' Two cells down, three to the right.
-                       Cursor.Position = btn.PointToScreen(New Point(10 + 3 * 160, 10 + 2 * 94))
-                       Mouse(btn, "OnMouseMove", 10 + 3 * 160, 10 + 2 * 94)
-                       Mouse(btn, "OnMouseUp", 10 + 3 * 160, 10 + 2 * 94)
-                   End Sub)
+            ' Two cells down, three to the right.
+            DragBy(btn, 3 * 160, 2 * 94)
             Assert.Equal(New Point(3, 2), New Point(a.GridX, a.GridY))
+            ' Dropped on an occupied cell, the two buttons change places.
+            DragBy(App.ButtonOf(bank.Items(1)), 2 * 160, 2 * 94)
+            Assert.Equal({New Point(1, 0), New Point(3, 2)}, bank.Items.Select(Function(i) New Point(i.GridX, i.GridY)).ToArray())
             ' Clicks in sort mode do not play.
             App.MouseClick(btn)
             Assert.Empty(App.Players())
@@ -63,14 +71,7 @@ Public Class GridTests
                    End Sub)
             Dim selected = App.Field(Of HashSet(Of GaltaTec.SoundItem))("_selectedSoundItems")
             Assert.True(App.UI(Function() selected.SetEquals({a, b})))
-            Dim btn = App.ButtonOf(a)
-            App.UI(Sub()
-                       Cursor.Position = btn.PointToScreen(New Point(10, 10))
-                       Mouse(btn, "OnMouseDown", 10, 10)
-                       Cursor.Position = btn.PointToScreen(New Point(10, 10 + 2 * 94))
-                       Mouse(btn, "OnMouseMove", 10, 10 + 2 * 94)
-                       Mouse(btn, "OnMouseUp", 10, 10 + 2 * 94)
-                   End Sub)
+            DragBy(App.ButtonOf(a), 0, 2 * 94)
             Assert.Equal({New Point(0, 2), New Point(1, 2), New Point(2, 0)}, bank.Items.Select(Function(i) New Point(i.GridX, i.GridY)).ToArray())
         Finally
             App.UI(Sub() F.Button10.PerformClick())
@@ -89,6 +90,15 @@ Public Class GridTests
         Assert.True(Key(Keys.Space))
         Assert.Same(bank.Items(1), App.Players().Single().Item)
         App.StopAll()
+        ' Down keeps the column: from k2 at (1,0) it goes to k3 at (1,1), not to k1 at (0,1).
+        App.UI(Sub()
+                   bank.Items(0).GridY = 1
+                   bank.Items(2).GridX = 1 : bank.Items(2).GridY = 1
+               End Sub)
+        App.Ask("RefreshSoundButtons")
+        Key(Keys.Right)
+        Key(Keys.Down)
+        Assert.Same(App.ButtonOf(bank.Items(2)), App.Field(Of Button)("_kbSelectedBtn"))
     End Sub
 
     <Fact>

@@ -45,10 +45,10 @@ Public Class LyricsTests
 
     <Fact>
     Public Sub LyricSyncStampsOffsetsSavesAndAutoSyncsThroughWhisperAndOpenCC()
-        ' Three tones with silence between them: the speech stand-in finds three stretches.
-        Dim parts = {App.MakeWave("t1", 1.0), App.MakeWave("q1", 0.8, 0), App.MakeWave("t2", 1.0), App.MakeWave("q2", 0.8, 0), App.MakeWave("t3", 1.0)}
+        ' Three tones with silence between them, in one mono file: the speech stand-in finds three stretches.
+        Dim parts = {App.MakeWave("t1", 1.0,, 1), App.MakeWave("q1", 0.8, 0, 1), App.MakeWave("t2", 1.0,, 1), App.MakeWave("q2", 0.8, 0, 1), App.MakeWave("t3", 1.0,, 1)}
         Dim song = Path.Combine(App.Dir, "三段.wav")
-        Using w As New NAudio.Wave.WaveFileWriter(song, New NAudio.Wave.WaveFormat(44100, 16, 2))
+        Using w As New NAudio.Wave.WaveFileWriter(song, New NAudio.Wave.WaveFormat(44100, 16, 1))
             For Each p In parts
                 Using r As New NAudio.Wave.WaveFileReader(p)
                     r.CopyTo(w)
@@ -91,6 +91,9 @@ Public Class LyricsTests
             AppFixture.OnUi(dlg, Sub() dlg.btnApplyOffset.PerformClick())
             Dim shifted = AppFixture.OnUi(dlg, Function() CStr(dlg.dgvLyrics.Rows(1).Cells("colTime").Value))
             Assert.Equal(CInt(stamped.Substring(6)) + 20, CInt(shifted.Substring(6)))
+            ' A cleared time cell takes back the row's time.
+            AppFixture.OnUi(dlg, Sub() dlg.dgvLyrics.Rows(1).Cells("colTime").Value = DBNull.Value)
+            Assert.Equal(shifted, AppFixture.OnUi(dlg, Function() CStr(dlg.dgvLyrics.Rows(1).Cells("colTime").Value)))
 
             AppFixture.OnUi(dlg, Sub() dlg.btnAutoSync.PerformClick())
             Assert.True(AppFixture.WaitFor(Function() AppFixture.OnUi(dlg, Function() dlg.lblAutoSyncStatus.Text.StartsWith("识别完成")), 20000), AppFixture.OnUi(dlg, Function() dlg.lblAutoSyncStatus.Text))

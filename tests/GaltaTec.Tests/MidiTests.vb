@@ -90,6 +90,8 @@ Public Class MidiTests
             Assert.Equal(New Byte() {&H90, 62, 127}, listener.Receive(remote))
             Dim fullFrame = listener.Receive(remote)
             Assert.Equal(New Byte() {&HF0, &H7F, &H7F, 1, 1}, fullFrame.Take(5).ToArray())
+            ' At the default 30 fps the hour byte carries rate code 3 in bits 6-5.
+            Assert.Equal(&H60, fullFrame(5) And &H60)
             Dim quarter = listener.Receive(remote)
             Assert.Equal(&HF1, CInt(quarter(0)))
             Assert.Equal(2, quarter.Length)

@@ -137,11 +137,15 @@ Public Class PlaybackTests
 
         App.WithDialog(Sub() F.Button12.PerformClick(),
                        Sub(d)
+                           DirectCast(d, GaltaTec.EqualizerForm).TrackBar1.Value = 2
                            Dim slider = AppFixture.Find(Of GaltaTec.EqSlider)(d)
                            slider.Value = GaltaTec.EqSlider.MaxRaw
                            d.Close()
                        End Sub)
         Assert.Equal(12.0F, p.Equalizer.GetBandGain(0), 1)
+        ' The linked neighbour keeps its gain (12 dB x 4/9) when the dialog is opened again.
+        App.WithDialog(Sub() F.Button12.PerformClick(), Sub(d) d.Close())
+        Assert.Equal(12.0F * 4 / 9, GaltaTec.BankManager.GetEqSettings().Gains(1), 3)
         App.StopAll()
     End Sub
 End Class

@@ -25,9 +25,12 @@ Public Class ProjectTests
         Dim first = Path.Combine(App.Dir, "第一工程.xml"), second = Path.Combine(App.Dir, "第二工程.xml")
         Dim original = GaltaTec.BankManager.GetDataFilePath()
         Dim lastProject = CStr(App.Ask("GetLastProjectPath"))
+        Dim autoPlay = GetType(GaltaTec.Form1).GetField("_lyricsAutoPlayEnabled", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+        Dim autoPlayFirst = App.Field(Of Boolean)("_lyricsAutoPlayEnabled")
         Try
             App.NewBankWith("工程一", App.MakeWave("p1", 1))
             ProjectMenu(Function(f) f.工程另存为ToolStripMenuItem, Sub(d) AppFixture.ChooseFile(d, first))
+            App.UI(Sub() autoPlay.SetValue(F, Not autoPlayFirst))
             Assert.True(File.Exists(first))
             Assert.Equal("工程另存：第一工程.xml", App.UI(Function() F.Label5.Text))
             ProjectMenu(Function(f) f.工程另存为ToolStripMenuItem, Sub(d) AppFixture.ChooseFile(d, second))
@@ -40,11 +43,13 @@ Public Class ProjectTests
             Assert.DoesNotContain("只在工程二", names)
             ' The UI state comes back too: the bank that was current when the project was saved.
             Assert.Equal("工程一", App.Field(Of GaltaTec.SoundBank)("_currentBank").Name)
+            Assert.Equal(autoPlayFirst, App.Field(Of Boolean)("_lyricsAutoPlayEnabled"))
 
             ProjectMenu(Function(f) f.载入工程ToolStripMenuItem, Sub(d) AppFixture.ChooseFile(d, second))
             Assert.Equal("只在工程二", App.Field(Of GaltaTec.SoundBank)("_currentBank").Name)
         Finally
             App.UI(Sub()
+                       autoPlay.SetValue(F, autoPlayFirst)
                        GaltaTec.BankManager.SetDataFilePath(original)
                        App.Ask("SetLastProjectPath", lastProject)
                    End Sub)

@@ -77,6 +77,11 @@ Public Class SoundMenuTests
         Dim resumedAt = App.UI(Function() App.Players().Single().Reader.CurrentTime.TotalSeconds)
         Assert.True(resumedAt > 0.5, resumedAt.ToString())
         Assert.StartsWith(at.AddDays(1).ToString("yyyy-MM-dd"), jingle.ScheduleTimeText)
+        ' A time a month behind (the machine slept) plays once and moves on to the next day ahead.
+        Dim map = App.Field(Of Dictionary(Of GaltaTec.SoundItem, Date))("ScheduleMap")
+        App.UI(Sub() map(jingle) = at.AddDays(-30))
+        Assert.True(AppFixture.WaitFor(Function() App.UI(Function() map(jingle) > Date.Now), 1000))
+        Assert.Same(bed, AppFixture.WaitFor(Function() If(App.Players().FirstOrDefault()?.Item Is bed, bed, Nothing), 5000))
         App.SoundMenu(jingle, Function(f) f.定时播放ToolStripMenuItem, Sub(d) DirectCast(d, GaltaTec.Timetask).Button1.PerformClick())
         Assert.Equal("", jingle.ScheduleTimeText)
         App.StopAll()

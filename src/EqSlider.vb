@@ -84,7 +84,7 @@ Public Class EqSlider
             If _brushUp Is Nothing OrElse _brushUp.Rectangle <> rect Then
                 _brushUp?.Dispose()
                 _brushUp = New LinearGradientBrush(rect,
-                    Color.FromArgb(80, MaxRaw, CenterRaw), Color.FromArgb(0, 200, 230),
+                    Color.FromArgb(80, 240, 120), Color.FromArgb(0, 200, 230),
                     LinearGradientMode.Vertical)
                 ' With TileFlipXY, pixels outside the brush rectangle mirror the gradient instead
                 ' of restarting it with a hard edge.
@@ -237,7 +237,7 @@ Public Class EqSlider
         MyBase.OnMouseWheel(e)
         ' A standard wheel notch is 120, giving 1 step. Deltas smaller than 120 truncate to 0 and
         ' do nothing.
-        Dim steps As Integer = e.Delta \ CenterRaw
+        Dim steps As Integer = e.Delta \ SystemInformation.MouseWheelScrollDelta
         ' This clamps and raises the event itself, without going through the Value setter.
         Dim newVal As Integer = Math.Max(MinRaw, Math.Min(MaxRaw, _value + steps))
         If newVal <> _value Then

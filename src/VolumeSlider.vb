@@ -162,7 +162,7 @@ Public Class VolumeSlider
         MyBase.OnMouseWheel(e)
         ' Each 120-unit notch moves the value by 5. Deltas under 120 truncate to 0 and are
         ' ignored.
-        Dim delta As Integer = e.Delta \ 120
+        Dim delta As Integer = e.Delta \ SystemInformation.MouseWheelScrollDelta
         Dim newVal As Integer = Math.Max(0, Math.Min(100, _value + delta * 5))
         If newVal <> _value Then
             _value = newVal

@@ -428,8 +428,8 @@ Partial Public Class Form1
 
     Private Sub StartWaveformBackgroundScan(filePath As String, gen As Integer)
         ' Example: a 300 px wide control gives 1200 peaks. The result is never below 120, and it
-        ' is capped at MIDI_DEVICE_TIMER_INTERVAL_MS (2000).
-        Dim peakCount = Math.Min(MIDI_DEVICE_TIMER_INTERVAL_MS, Math.Max(120, WaveformControl1.Width * 4))
+        ' is capped at 2000.
+        Dim peakCount = Math.Min(2000, Math.Max(120, WaveformControl1.Width * 4))
         WaveformControl1.BeginIncrementalPeaks(peakCount, filePath)
 
         Threading.ThreadPool.QueueUserWorkItem(

@@ -686,7 +686,7 @@ Partial Public Class Form1
     End Sub
     Private Sub StartWaveformBackgroundScan(filePath As String, gen As Integer)
         ' Four peaks per pixel, kept between 120 and 2000, so a 300 px control gets 1200.
-        Dim peakCount As Integer = Math.Min(MIDI_DEVICE_TIMER_INTERVAL_MS, Math.Max(120, WaveformControl1.Width * 4))
+        Dim peakCount As Integer = Math.Min(2000, Math.Max(120, WaveformControl1.Width * 4))
         WaveformControl1.BeginIncrementalPeaks(peakCount, filePath)
         System.Threading.ThreadPool.QueueUserWorkItem(
             Sub()

@@ -167,9 +167,9 @@ Partial Public Class Form1
                         If startGx >= 0 AndAlso startGy >= 0 AndAlso IsGridOccupied(startGx, startGy) Then
                             ' A wrapped or advanced cell may already hold a button, so jump to the
                             ' nearest free cell instead of stacking.
-                            Dim enxtGrid = FindNearestFreeGrid(startGx, startGy)
-                            startGx = enxtGrid.X
-                            startGy = enxtGrid.Y
+                            Dim nextGrid = FindNearestFreeGrid(startGx, startGy)
+                            startGx = nextGrid.X
+                            startGy = nextGrid.Y
                         End If
                     End If
                 End If

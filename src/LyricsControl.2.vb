@@ -384,10 +384,10 @@ Public Class LyricsControl
         Dim k As String
         Dim v As String
         ' Only the first colon splits, so "Time: 03:20" becomes key "Time" and value "03:20".
-        Dim coLon = cellText.IndexOf(":"c)
-        If coLon >= 0 Then
-            k = cellText.Substring(0, coLon)
-            v = cellText.Substring(coLon + 1).TrimStart()
+        Dim colonIdx = cellText.IndexOf(":"c)
+        If colonIdx >= 0 Then
+            k = cellText.Substring(0, colonIdx)
+            v = cellText.Substring(colonIdx + 1).TrimStart()
         Else
             k = cellText : v = ""
         End If

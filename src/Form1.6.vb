@@ -118,9 +118,9 @@ Partial Public Class Form1
                 ' NAudio packs a short message as status in the low byte, then note, then
                 ' velocity. Channel 1, note 60, velocity 100 gives &H643C90. Note-off is sent with
                 ' velocity 0.
-                _midiOut.Send(CInt(&H90 Or channel Or (note << 8) Or (velocity << 16)))
+                _midiOut.Send(&H90 Or channel Or (note << 8) Or (velocity << 16))
             Else
-                _midiOut.Send(CInt(&H80 Or channel Or (note << 8)))
+                _midiOut.Send(&H80 Or channel Or (note << 8))
             End If
         Catch ex As Exception
             Label5.Text = "MIDI Note 发送失败：" & ex.Message
@@ -187,7 +187,7 @@ Partial Public Class Form1
         Dim hours As Integer = CInt((totalSeconds \ 3600) Mod 24)
         ' The hour byte holds hours in its low five bits (0 to 23 after the Mod 24 above) and the
         ' rate code above them.
-        Dim hourRate As Integer = CInt((MtcRateCode() << 5) Or (hours And &H1F))
+        Dim hourRate As Integer = (MtcRateCode() << 5) Or (hours And &H1F)
         ' Full-frame SysEx layout is F0 7F 7F 01 01 hh mm ss ff F7, addressed to all devices
         ' (device ID 7F).
         _midiOut.SendBuffer(New Byte() {
@@ -221,7 +221,7 @@ Partial Public Class Form1
         ' Status F1 goes in the low byte and the data byte goes in the next one, with the piece in
         ' its high nibble and the value in its low nibble. Piece 2 with 15 seconds gives data &H2F
         ' and the packed value &H2FF1.
-        _midiOut.Send(CInt(&HF1 Or ((pieceIndex << 4) Or dataValue) << 8))
+        _midiOut.Send(&HF1 Or ((pieceIndex << 4) Or dataValue) << 8)
     End Sub
     Private Sub MIDI设置ToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles MIDI设置ToolStripMenuItem.Click
         Dim item = TryCast(cmsSound.Tag, SoundItem)

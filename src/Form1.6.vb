@@ -692,7 +692,7 @@ Partial Public Class Form1
             Sub()
                 Try
                     ComputeWaveformPeaksIncremental(filePath, peakCount,
-                                                  Sub(udStart As Integer, updata As Single(), done As Boolean)
+                                                  Sub(startIndex As Integer, peaks As Single(), done As Boolean)
                                                       ' The generation is checked on the pool thread to
                                                       ' avoid posting stale data, and again on the UI
                                                       ' thread because a newer scan can start before the
@@ -708,7 +708,7 @@ Partial Public Class Form1
                                                       Else
                                                           Me.BeginInvoke(New Action(Sub()
                                                                                         If gen <> _waveformGen Then Return
-                                                                                        WaveformControl1.AppendUpdata(udStart, updata)
+                                                                                        WaveformControl1.AppendPeaks(startIndex, peaks)
                                                                                     End Sub))
                                                       End If
                                                   End Sub)

@@ -102,10 +102,6 @@ Public Class WaveformControl
         Invalidate()
     End Sub
 
-    Public Sub AppendUpdata(startIndex As Integer, values As Single())
-        AppendPeaks(startIndex, values)
-    End Sub
-
     Public Sub FinishIncrementalPeaks()
         _loading = False
         Invalidate()

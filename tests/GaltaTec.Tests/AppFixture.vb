@@ -32,7 +32,7 @@ Public Class AppFixture
         uiThread.SetApartmentState(ApartmentState.STA)
         uiThread.Start()
         Form = WaitFor(Function() Application.OpenForms.OfType(Of GaltaTec.Form1)().FirstOrDefault())
-        Dim p = WaitFor(Function() Application.OpenForms.OfType(Of GaltaTec.pay)().FirstOrDefault())
+        Dim p = WaitFor(Function() Application.OpenForms.OfType(Of GaltaTec.pay)().FirstOrDefault(Function(x) x.InvokeRequired))
         PayShown = p IsNot Nothing
         WaitFor(Function() OnUi(p, Function() p.Button1.Enabled AndAlso p.Button1.Text = "继续使用"), 20000)
         OnUi(p, Sub() p.Button1.PerformClick())
@@ -94,10 +94,14 @@ Public Class AppFixture
         AwaitCaller(caller)
     End Sub
 
+    ''' <summary>
+    ''' Starts trigger and returns the window it opens, once its handle belongs to the UI thread
+    ''' (InvokeRequired): before that, Mono runs an Invoke on the calling thread.
+    ''' </summary>
     Public Function OpenDialog(trigger As Action, ByRef caller As IAsyncResult) As Form
         Dim before = UI(Function() Application.OpenForms.Cast(Of Form)().ToList())
         caller = Form.BeginInvoke(trigger)
-        Dim dlg = WaitFor(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) Not before.Contains(f) AndAlso f.Visible))
+        Dim dlg = WaitFor(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) Not before.Contains(f) AndAlso f.Visible AndAlso f.InvokeRequired))
         Assert.NotNull(dlg)
         Return dlg
     End Function

@@ -37,7 +37,7 @@ Public Class BankTests
                                 AppFixture.Find(Of TextBox)(d1).Text = "甲"
                                 AppFixture.Click(d1, "确定")
                             End Sub)
-        Dim d2 = AppFixture.WaitFor(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x IsNot d1 AndAlso x.Text = "添加音乐合集" AndAlso x.Visible))
+        Dim d2 = AppFixture.WaitFor(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x IsNot d1 AndAlso x.Text = "添加音乐合集" AndAlso x.Visible AndAlso x.InvokeRequired))
         Assert.Equal("合集已存在！甲", App.UI(Function() F.Label5.Text))
         AppFixture.OnUi(d2, Sub() AppFixture.Click(d2, "取消"))
         App.AwaitCaller(caller)

@@ -65,7 +65,7 @@ Public Class LyricsTests
             For Each pick In {Tuple.Create(dlg.btnImportAudio, song), Tuple.Create(dlg.btnImportLyrics, lrc)}
                 Dim before = Application.OpenForms.Cast(Of Form)().ToList()
                 Dim done = dlg.BeginInvoke(New Action(Sub() pick.Item1.PerformClick()))
-                Dim fd = AppFixture.WaitFor(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) Not before.Contains(x) AndAlso x.Visible))
+                Dim fd = AppFixture.WaitFor(Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) Not before.Contains(x) AndAlso x.Visible AndAlso x.InvokeRequired))
                 AppFixture.OnUi(fd, Sub() AppFixture.ChooseFile(fd, pick.Item2))
                 dlg.EndInvoke(done)
             Next

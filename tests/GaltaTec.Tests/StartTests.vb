@@ -34,7 +34,7 @@ Public Class DonationTests
     <Fact>
     Public Sub DonateShowsOrderAmountAndQrAndPollsPendingWithoutRegistering()
         App.UI(Sub() App.Ask("ShowPayBlocking"))
-        Dim p = AppFixture.WaitFor(Function() Application.OpenForms.OfType(Of GaltaTec.pay)().FirstOrDefault())
+        Dim p = AppFixture.WaitFor(Function() Application.OpenForms.OfType(Of GaltaTec.pay)().FirstOrDefault(Function(x) x.InvokeRequired))
         Assert.False(App.UI(Function() App.Form.Enabled))
         Assert.True(AppFixture.WaitFor(Function() AppFixture.OnUi(p, Function() p.Button2.Enabled), 10000))
         AppFixture.OnUi(p, Sub() p.Button2.PerformClick())

@@ -487,8 +487,8 @@ Public Module BankManager
     Public Sub SavePages(ByVal pages As List(Of List(Of SoundBank)))
         Try
             ' The whole file is rewritten from pages, and each page becomes a Page element in list
-            ' order. Empty pages are still written, so page positions survive a reload. If pages
-            ' is Nothing, the exception is swallowed and nothing is written.
+            ' order. Empty pages are still written, so page positions survive a reload. If the file
+            ' cannot be written, or pages is Nothing, a message says so and nothing is written.
             Dim xdoc As New XDocument(
                 New XDeclaration("1.0", "utf-8", Nothing),
                 New XElement("SoundBanks",
@@ -531,6 +531,7 @@ Public Module BankManager
             AppendUiState(xdoc.Root)
             xdoc.Save(GetDataFilePath())
         Catch ex As Exception
+            MessageBox.Show("无法保存工程文件：" & ex.Message, "保存工程", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 

@@ -48,7 +48,13 @@ Public Class BankTests
         Assert.Equal("丙", banks(1).Name)
         App.UI(Sub() F.miBankUp.PerformClick())
         Assert.Equal({"丙", "甲"}, banks.Select(Function(b) b.Name).ToArray())
-        App.UI(Sub() F.miBankDown.PerformClick())
+        ' With the project file locked the move still happens, and a message says it was not saved.
+        Using lock = New FileStream(GaltaTec.BankManager.GetDataFilePath(), FileMode.Open, FileAccess.Read, FileShare.None)
+            App.WithDialog(Sub() F.miBankDown.PerformClick(), Sub(d)
+                                                                  Assert.Equal("保存工程", d.Text)
+                                                                  d.Close()
+                                                              End Sub)
+        End Using
         Assert.Equal({"甲", "丙"}, banks.Select(Function(b) b.Name).ToArray())
         App.WithDialog(Sub() F.miDeleteBank.PerformClick(), Sub(d) d.DialogResult = DialogResult.Yes)
         Assert.Equal({"甲"}, banks.Select(Function(b) b.Name).ToArray())

@@ -299,17 +299,15 @@ Public Module BankManager
                     End If
                     gains(b) = Math.Max(-12.0F, Math.Min(12.0F, fv))
                 Next
-                ' The curve is applied only if all 32 bands parse. Otherwise the cached gains,
-                ' Bypassed and WaveWidth all keep whatever they held before.
-                If allFound Then
-                    _uiEqGains = gains
-                    Dim outEl As XElement
-                    outEl = eqEl.Element("Bypassed") : If outEl IsNot Nothing Then _uiEqBypassed = ParseBool(outEl.Value)
-                    ' Integer.TryParse writes 0 into the cached width when the text is not
-                    ' numeric, so a malformed WaveWidth leaves the width at 0 rather than the
-                    ' earlier value.
-                    outEl = eqEl.Element("WaveWidth") : If outEl IsNot Nothing AndAlso Integer.TryParse(outEl.Value, _uiEqWaveWidth) Then _uiEqWaveWidth = Math.Max(0, Math.Min(8, _uiEqWaveWidth))
-                End If
+                ' The curve is applied only if all 32 bands parse. Otherwise the cached gains keep
+                ' whatever they held before; Bypassed and WaveWidth are read either way.
+                If allFound Then _uiEqGains = gains
+                Dim outEl As XElement
+                outEl = eqEl.Element("Bypassed") : If outEl IsNot Nothing Then _uiEqBypassed = ParseBool(outEl.Value)
+                ' Integer.TryParse writes 0 into the cached width when the text is not
+                ' numeric, so a malformed WaveWidth leaves the width at 0 rather than the
+                ' earlier value.
+                outEl = eqEl.Element("WaveWidth") : If outEl IsNot Nothing AndAlso Integer.TryParse(outEl.Value, _uiEqWaveWidth) Then _uiEqWaveWidth = Math.Max(0, Math.Min(8, _uiEqWaveWidth))
             Else
                 _uiEqGains = Nothing : _uiEqBypassed = False
             End If

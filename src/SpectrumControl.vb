@@ -257,11 +257,13 @@ Public Class SpectrumControl
 
     ''' <summary>
     ''' Labels are placed on a 32-slot layout with gaps, not on the curve's point spacing. Each
-    ''' freqBarIdx entry must pair with a label and be below 32.
+    ''' freqBarIdx entry must pair with a label and be below 32. Bar i holds the FFT bins from
+    ''' 2^(i/4) to 2^((i+1)/4), about 86 Hz each at 44.1 kHz, so each label sits on the bar that
+    ''' holds its frequency, and nothing below 86 Hz is shown.
     ''' </summary>
     Private Sub DrawFreqLabels(g As Graphics, gap As Integer, barAreaHeight As Single, labelAreaHeight As Integer)
-        Dim freqLabels() As String = {"20", "40", "80", "160", "315", "630", "1k", "2k", "5k", "20k"}
-        Dim freqBarIdx() As Integer = {0, 3, 6, 9, 13, 16, 18, 21, 26, 31}
+        Dim freqLabels() As String = {"80", "160", "315", "630", "1k", "2k", "5k", "20k"}
+        Dim freqBarIdx() As Integer = {0, 4, 7, 11, 14, 18, 23, 31}
 
         ' A width of 800 gives (800 - 66) / 32, about 22.94 px per slot.
         Dim barWidth As Double = (Me.Width - gap * 33) / 32.0

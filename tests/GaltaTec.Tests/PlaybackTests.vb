@@ -18,7 +18,7 @@ Public Class PlaybackTests
 
     <Fact>
     Public Sub ClickPlaysWithTimeMeterSpectrumAndEndOfPlayStops()
-        Dim bank = App.NewBankWith("播放", App.MakeWave("tone1", 1.5), App.MakeWave("tone2", 1.5, 880))
+        Dim bank = App.NewBankWith("播放", App.MakeWave("tone1", 1.5, 1000), App.MakeWave("tone2", 1.5, 880))
         Assert.Equal(2, bank.Items.Count)
         App.MouseClick(App.ButtonOf(bank.Items(0)))
         Assert.Same(bank.Items(0), Playing())
@@ -26,6 +26,20 @@ Public Class PlaybackTests
         Assert.True(AppFixture.WaitFor(Function() App.UI(Function() F.Label2.Text <> "已播 00:00.00"), 5000))
         Dim levels = DirectCast(GetType(GaltaTec.SpectrumControl).GetField("_levels", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(F.SpectrumControl1), Single())
         Assert.True(AppFixture.WaitFor(Function() levels.Any(Function(v) v > 0), 5000))
+        ' The 1 kHz tone's loudest bar has its label ("1k") centred below it.
+        Dim peak = Array.IndexOf(levels, levels.Max())
+        Dim shot = App.UI(Function()
+                              Dim bmp As New Bitmap(F.SpectrumControl1.Width, F.SpectrumControl1.Height)
+                              F.SpectrumControl1.DrawToBitmap(bmp, New Rectangle(Point.Empty, bmp.Size))
+                              Return bmp
+                          End Function)
+        Dim ink = Function(x As Integer) Enumerable.Range(shot.Height - 16, 13).Any(Function(y) shot.GetPixel(x, y).G > 40)
+        Dim x0 = CInt((peak + 0.5) * shot.Width / 32)
+        Dim l = x0, r = x0
+        While {1, 2, 3}.Any(Function(d) ink(l - d)) : l -= 1 : End While
+        While {1, 2, 3}.Any(Function(d) ink(r + d)) : r += 1 : End While
+        Assert.True(r - l > 4, $"no label under bar {peak}")
+        Assert.InRange((l + r) / 2, x0 - 3, x0 + 3)
         ' The sound ends: the end-of-play path removes the player and nothing else plays.
         Assert.True(AppFixture.WaitFor(Function() App.Players().Count = 0, 8000))
         Assert.True(bank.Items(0).HasPlayed)

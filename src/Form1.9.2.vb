@@ -251,7 +251,7 @@ Partial Public Class Form1
             Dim cts As New CancellationTokenSource()
             _activeCacheDownloadCts = cts
             _activeCacheDownloadPath = cacheFile
-            Dim resumeFrom As Long = SafeGetFileLength(cacheFile)
+            Dim resumeFrom As Long = SafeGetFileLength(cacheFile & ".part")
             SafeSetLabel5("正在缓存：" & item.DisplayName() & " " & ResumePercentLabel(resumeFrom))
             Dim ct = cts.Token
             Dim downloadCts = cts
